@@ -1,0 +1,7 @@
+''' <summary>
+''' Класс для работы с ошибками
+''' </summary>
+Public Class ErrorHandler
+
+
+End Class

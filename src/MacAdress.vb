@@ -1,0 +1,39 @@
+Imports System.Management
+
+Public Class MacAdress
+
+    ''' <summary>
+    ''' Returns the ApplicationData folder path plus "\" plus the MAC address, not the bare address.
+    ''' The loop stops at the first adapter that matches PreviousAddress or is IP-enabled, so a
+    ''' match listed later is never chosen. If neither is found, only the folder path is returned.
+    ''' </summary>
+    Function GetMacAddress(Optional ByVal PreviousAddress As String = "") As String
+        Try
+            Dim Server As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\"
+
+            Dim mc As ManagementClass = New ManagementClass("Win32_NetworkAdapterConfiguration")
+            Dim moc As ManagementObjectCollection = mc.GetInstances()
+            Dim Str As String = ""
+            For Each mo As ManagementObject In moc
+                If (PreviousAddress.Length > 0 And mo("MacAddress") = PreviousAddress) Then
+
+                    Server += mo("MacAddress").ToString()
+                    Exit For
+                Else
+                    If mo("IPEnabled") = True Then
+
+                        Server += mo("MacAddress").ToString()
+
+                        Exit For
+
+                    End If
+
+                End If
+            Next
+
+            Return Server
+        Catch ex As Exception
+            Throw New Exception("Can´t return MAC address", ex)
+        End Try
+    End Function
+End Class
