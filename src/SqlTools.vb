@@ -174,7 +174,7 @@ Public Class SqlTools
                         Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Double)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
                         If query.ToList.Count <> 0 Then
 
-                            If a <> 0 Then
+                            If a = 0 Then
                                 result = query.CopyToDataTable
                                 a = result.Rows.Count
                             Else
@@ -193,7 +193,7 @@ Public Class SqlTools
                         Dim query = From dt In lastData.AsEnumerable() Where dt(vColumn.ColumnName).ToString.Contains(searchString) Select dt
                         If query.ToList.Count <> 0 Then
 
-                            If a <> 0 Then
+                            If a = 0 Then
                                 result = query.CopyToDataTable
                                 a = result.Rows.Count
                             Else
@@ -213,7 +213,7 @@ Public Class SqlTools
                         Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of DateTime)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
                         If query.ToList.Count <> 0 Then
 
-                            If a <> 0 Then
+                            If a = 0 Then
                                 result = query.CopyToDataTable
                                 a = result.Rows.Count
                             Else

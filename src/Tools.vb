@@ -449,7 +449,7 @@ Public Class Tools
         ' Create a MemoryStream.
         Dim memoryStream As New MemoryStream
         [string] = StripNullCharacters([string])
-        Dim array As Byte() = Text.Encoding.UTF8.GetBytes([string].ToCharArray)
+        Dim array As Byte() = System.Text.Encoding.UTF8.GetBytes([string].ToCharArray)
 
         Dim keyLength As Integer = Len(key)
         If keyLength >= 32 Then
@@ -460,7 +460,7 @@ Public Class Tools
             key += StrDup(missingKey, "X")
         End If
 
-        Dim convertedKey As Byte() = Text.Encoding.UTF8.GetBytes(key.ToCharArray)
+        Dim convertedKey As Byte() = System.Text.Encoding.UTF8.GetBytes(key.ToCharArray)
         Dim RMCrypto As New RijndaelManaged()
 
         Try
@@ -494,7 +494,7 @@ Public Class Tools
             key += StrDup(missingKey, "X")
         End If
 
-        Dim convertedKey As Byte() = Text.Encoding.UTF8.GetBytes(key.ToCharArray)
+        Dim convertedKey As Byte() = System.Text.Encoding.UTF8.GetBytes(key.ToCharArray)
         Dim bytes As Byte() = New Byte(encryptedValue.Length) {}
 
         Dim memoryStream As New MemoryStream(encryptedValue)
@@ -504,7 +504,7 @@ Public Class Tools
             memoryStream.Close()
             cryptoStream.Close()
 
-            Dim value As String = Text.Encoding.UTF8.GetString(bytes)
+            Dim value As String = System.Text.Encoding.UTF8.GetString(bytes)
             Return StripNullCharacters(value)
 
         Catch ex As Exception
