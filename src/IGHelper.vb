@@ -144,6 +144,9 @@ Public Class IGHelper
                 For i = 1 To MenuKeys.Length - 1
                     key = MenuKeys(i)
                     s = MenuCaptions(i)
+                    If key.IndexOf(".") = -1 Then
+                        MenuCaptionKeys.Add(key) : MenuCaptionsOn.Add(s, key)
+                    End If
                     If System.Diagnostics.Debugger.IsAttached Then
                         System.Diagnostics.Debug.Print(key)
                     End If
