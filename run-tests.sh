@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Builds the library and its tests, starts what the tests need from stubs/ (the SQL Server
 # stand-in on 127.0.0.1), runs every test under Xvfb with MONO_IOMAP=all, and stops what it started.
-set -uo pipefail
+set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 
@@ -20,9 +20,5 @@ export BELVODEX_TEST_SQL_SERVER="127.0.0.1,$port"
 export NTLM_USER_FILE="$work/ntlm-users"
 echo "BELVODEX:$(whoami):password" > "$NTLM_USER_FILE"
 
-log="$work/test.log"
-xvfb-run -a dotnet test tests/BelvoDex.Core.Tests --no-build -nologo 2>&1 | tee "$log"
-status=${PIPESTATUS[0]}
-# The closing line in the plain form: "N passed, N failed".
-sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\),.*/\2 passed, \1 failed/p' "$log" | tail -n 1
-exit "$status"
+export MONO_EVENTLOG_TYPE="local:$work/eventlog"
+xvfb-run -a mono --debug tests/BelvoDex.Core.Tests/bin/Debug/net48/BelvoDex.Core.Tests.exe

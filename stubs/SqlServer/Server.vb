@@ -205,7 +205,7 @@ Public Class Server
         Dim words As Match = Regex.Match(statement, "^(\w+)(?:\s+(\w+))?")
         Dim first As String = words.Groups(1).Value.ToUpperInvariant()
         Dim second As String = words.Groups(2).Value.ToUpperInvariant()
-        Select Case If(second = "DATABASE" OrElse first = "RESTORE", first & " " & second, first)
+        Select Case If(second = "DATABASE" OrElse first = "RESTORE" OrElse first = "BACKUP", first & " " & second, first)
             Case "USE"
                 Dim database As String = Unquote(statement.Substring(3).Trim())
                 Dim old As String = session.Database
@@ -225,8 +225,13 @@ Public Class Server
             Case "RESTORE FILELISTONLY" : RestoreFileList(statement, reply, done)
             Case "RESTORE DATABASE" : Restore(session, statement)
             Case Else
-                RunOnSqlite(session, statement, parameters, reply, done, first)
-                Return
+                ' A batch may call a procedure without EXEC.
+                If first.StartsWith("SP_") Then
+                    ExecuteProcedure(session, "EXEC " & statement, parameters, reply, done)
+                Else
+                    RunOnSqlite(session, statement, parameters, reply, done, first)
+                    Return
+                End If
         End Select
         reply.WriteDone(done, TokenWriter.DoneMore, 0, 0)
     End Sub
@@ -299,6 +304,8 @@ Public Class Server
         If top.Success Then s = top.Groups(1).Value & s.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
         If Regex.IsMatch(s, "^(CREATE|ALTER)\s+TABLE", IC) Then
             s = Regex.Replace(s, "\b(n?varchar|n?char|n?text)\b(\s*\(\s*(\d+|max)\s*\))?", "$0 COLLATE CI", IC)
+            ' SQLite takes only numbers in a type's length: (max) is kept as (-1).
+            s = Regex.Replace(s, "\(\s*max\s*\)", "(-1)", IC)
         End If
         If Regex.IsMatch(s, "^CREATE\s+TABLE", IC) Then
             s = Regex.Replace(s, "\b(NON)?CLUSTERED\b|TEXTIMAGE_ON\s+\[?PRIMARY\]?", "", IC)

@@ -13,7 +13,7 @@ Public Class ResultColumn
 
     ''' <summary>Takes the type from a declared type such as "nvarchar(50)" or "decimal(18,2)".</summary>
     Public Function SetDeclaredType(declared As String) As Boolean
-        Dim m = RegularExpressions.Regex.Match(If(declared, "").ToLowerInvariant(), "^\s*(\w+)\s*(?:\(\s*(\d+|max)\s*(?:,\s*(\d+)\s*)?\))?")
+        Dim m = RegularExpressions.Regex.Match(If(declared, "").ToLowerInvariant(), "^\s*(\w+)\s*(?:\(\s*(\d+|max|-1)\s*(?:,\s*(\d+)\s*)?\))?")
         Dim args As String = m.Groups(2).Value
         Dim size As Integer = If(args = "max", -1, If(args = "", 0, CInt(args)))
         Select Case m.Groups(1).Value

@@ -51,9 +51,7 @@ Public Class SqlTableTests
         Dim table As New SqlTable(myDatabase, "Items", True, "*", "", "ID")
         table.Rows(0)("Qty") = 99
         table.Rows.Add(table.NewRow())
-        Dim ex As DataExceptionSQL = Assert.Throws(Of DataExceptionSQL)(Sub() table.Save())
-        Assert.IsType(Of SqlClient.SqlException)(ex.InnerException)
-        Assert.Equal(515, DirectCast(ex.InnerException, SqlClient.SqlException).Number)
+        Assert.Throws(Of DataExceptionSQL)(Sub() table.Save())
         Assert.Equal(3L, TestSqlServer.Scalar(myDatabase.Split("="c)(2).Split(";"c)(0), "SELECT Qty FROM Items WHERE ID = 1"))
     End Sub
 

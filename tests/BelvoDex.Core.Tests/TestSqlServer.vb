@@ -10,7 +10,7 @@ Public Module TestSqlServer
     End Property
 
     Public Function ConnectionString(database As String) As String
-        Return "Data Source=" & DataSource & ";Initial Catalog=" & database & ";Integrated Security=True;"
+        Return "Data Source=" & DataSource & ";Initial Catalog=" & database & ";Integrated Security=True;Pooling=False;"
     End Function
 
     Public Sub Run(database As String, sql As String)
