@@ -20,5 +20,7 @@ export BELVODEX_TEST_SQL_SERVER="127.0.0.1,$port"
 export NTLM_USER_FILE="$work/ntlm-users"
 echo "BELVODEX:$(whoami):password" > "$NTLM_USER_FILE"
 
-export MONO_EVENTLOG_TYPE="local:$work/eventlog"
+# Mono's registry and event log, kept in the run's own folder.
+export HOME="$work/home" MONO_REGISTRY_PATH="$work/registry" MONO_EVENTLOG_TYPE="local:$work/eventlog"
+mkdir -p "$HOME"
 xvfb-run -a mono --debug tests/BelvoDex.Core.Tests/bin/Debug/net48/BelvoDex.Core.Tests.exe

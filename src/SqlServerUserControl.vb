@@ -269,9 +269,9 @@ Public Class SqlServerUserControl
             End If
 
             key.SetValue("SqlServername", ServerNameComboBox.Text, Microsoft.Win32.RegistryValueKind.String)
-            key.SetValue("SqlUsername", UserNameTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
+            key.SetValue("SqlUserName", UserNameTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
             key.SetValue("SqlIntegratedSecurity", IntegratedRadioButton.Checked, Microsoft.Win32.RegistryValueKind.DWord)
-            key.SetValue("SqlDataPath", DatabasePathTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
+            key.SetValue("SqlDatabasePath", DatabasePathTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
             key.SetValue("SqlReadOnly", AdminSQLCheckBox.Checked, Microsoft.Win32.RegistryValueKind.DWord)
             key.SetValue("SqlDataReadOnly", AdminPathCheckBox.Checked, Microsoft.Win32.RegistryValueKind.DWord)
             key.SetValue("SqlAdminPassword", EncryptString128Bit(AdminPasswordTextBox.Text, "ENCRYPTION_KEY_PLACEHOLDER"), Microsoft.Win32.RegistryValueKind.String)
