@@ -344,6 +344,7 @@ Public Class Tools
         runningProcs = Process.GetProcessesByName(appObjName).Length
 
         If runningProcs > 1 Then
+            Return True
         End If
 
         appObjName = Nothing
