@@ -44,6 +44,9 @@ Public Class SqlDatabaseTests
     Public Sub CreateCleansTheNameAndRequiresNames()
         Dim name As String = New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "Åkers Bygg & Co. " & myName)
         Assert.Equal("AkersByggCo" & myName, name)
+        ' A database of that name elsewhere: the server says it exists, and Create takes the next name.
+        TestSqlServer.Run("master", "CREATE DATABASE [" & myName & "]")
+        Assert.Equal(myName & "(1)", New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, myName))
         Assert.Equal("Inget databasnamn angivet!", Assert.Throws(Of Exception)(Function() New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "")).Message)
         Assert.Equal("Inget servernamn angivet!", Assert.Throws(Of Exception)(Function() New SqlDatabase().Create("", myDataPath, "X")).Message)
     End Sub
