@@ -5,7 +5,7 @@ Public Module TestSqlServer
 
     Public ReadOnly Property DataSource As String
         Get
-            Return Environment.GetEnvironmentVariable("BELVODEX_TEST_SQL_SERVER")
+            Return Environment.GetEnvironmentVariable("SQL_SERVER")
         End Get
     End Property
 
