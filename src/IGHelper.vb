@@ -145,7 +145,8 @@ Public Class IGHelper
                     key = MenuKeys(i)
                     s = MenuCaptions(i)
                     If key.IndexOf(".") = -1 Then
-                        MenuCaptionKeys.Add(key) : MenuCaptionsOn.Add(s, key)
+                        MenuCaptionKeys.Add(key)
+                        MenuCaptionsOn.Add(s, key)
                     End If
                     If System.Diagnostics.Debugger.IsAttached Then
                         System.Diagnostics.Debug.Print(key)
