@@ -28,7 +28,7 @@ Public Class ResultColumn
                 Precision = If(size > 0, size, 18)
                 Scale = If(m.Groups(3).Success, CInt(m.Groups(3).Value), 0)
             Case "nvarchar", "varchar", "nchar", "char", "varbinary", "binary"
-                Kind = m.Groups(1).Value.Replace("binary", "varbinary").Replace("varvar", "var")
+                Kind = If(m.Groups(1).Value.EndsWith("binary"), "varbinary", m.Groups(1).Value)
                 Me.Size = If(size = 0, 1, size)
             Case "image" : Kind = "varbinary" : Me.Size = -1
             Case Else : Return False
