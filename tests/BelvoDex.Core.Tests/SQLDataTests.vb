@@ -1,7 +1,7 @@
 Public Class SQLDataTests
 
-    Private ReadOnly myDatabase As String = TestSqlServer.NewItemsDatabase()
-    Private ReadOnly myName As String = myDatabase.Split("="c)(2).Split(";"c)(0)
+    Private ReadOnly myName As String = TestSqlServer.NewItemsDatabase()
+    Private ReadOnly myDatabase As String = TestSqlServer.ConnectionString(myName)
 
     <Fact>
     Public Sub RunQueryWithAndWithoutTransactionAndRollsBackAFailure()
@@ -62,8 +62,8 @@ Public Class TranslateObjectTests
 
     <Fact>
     Public Sub TranslationCollectionGoesBothWaysAndTranslatesAComboBox()
-        Dim database As String = TestSqlServer.NewItemsDatabase()
-        Dim name As String = database.Split("="c)(2).Split(";"c)(0)
+        Dim name As String = TestSqlServer.NewItemsDatabase()
+        Dim database As String = TestSqlServer.ConnectionString(name)
         TestSqlServer.Run(name, "CREATE TABLE DatabaseTranslationTable (Type nvarchar(20) NOT NULL, sv nvarchar(100) NOT NULL, [en-us] nvarchar(100) NOT NULL, PRIMARY KEY (Type, sv))
 INSERT INTO DatabaseTranslationTable VALUES (N'field', N'Namn', N'Name')
 INSERT INTO DatabaseTranslationTable VALUES (N'field', N'Antal', N'Quantity')

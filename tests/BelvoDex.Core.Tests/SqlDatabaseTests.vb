@@ -149,7 +149,7 @@ Public Class SqlDatabaseTests
         Assert.Equal("Acme", database.GetDataFromConnectionString(cs, "Initial Catalog"))
         Assert.Null(database.GetDataFromConnectionString(cs, "User ID"))
 
-        Assert.Equal("A:cme.belvodex", database.GetCompanyFilename(myDataPath, "A:cme", cs).Replace("A:", "A:"))
+        Assert.Equal("Acme.belvodex", database.GetCompanyFilename(myDataPath, "Ac%me", cs))
         File.WriteAllText(Path.Combine(myDataPath, "Acme.belvodex"), "[Database]" & vbCrLf & "ConnectionString=" & cs & vbCrLf)
         Assert.Equal(cs, database.GetConnectionStringFromClientFile(Path.Combine(myDataPath, "Acme.belvodex")))
         Assert.Equal("", database.GetConnectionStringFromClientFile(Path.Combine(myDataPath, "Missing.belvodex")))

@@ -1,6 +1,7 @@
 Public Class SqlTableTests
 
-    Private ReadOnly myDatabase As String = TestSqlServer.NewItemsDatabase()
+    Private ReadOnly myName As String = TestSqlServer.NewItemsDatabase()
+    Private ReadOnly myDatabase As String = TestSqlServer.ConnectionString(myName)
 
     Private Function Names(table As DataTable) As String()
         Return table.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))).ToArray()
@@ -17,7 +18,7 @@ Public Class SqlTableTests
     <Fact>
     Public Sub GetRowsAddsFilterAndSortToAnInitiatingSqlWithItsOwn()
         Dim table As New SqlTable(myDatabase, "Items", "SELECT * FROM Items WHERE Qty > 1 ORDER BY Name")
-        Assert.Equal({"Äpple", "Päron", "Plommon"}.OrderBy(Function(n) n).Count(), table.Rows.Count)
+        Assert.Equal(3, table.Rows.Count)
         table.GetRows("*", "Name LIKE 'P%'", "Qty DESC")
         Assert.Equal("SELECT * FROM Items WHERE Qty > 1 AND (Name LIKE 'P%') ORDER BY Qty DESC", table.LastSQL)
         Assert.Equal({"Päron", "Plommon"}, Names(table))
@@ -48,8 +49,7 @@ Public Class SqlTableTests
 
     <Fact>
     Public Sub SavesAndLoadsEveryColumnType()
-        Dim name As String = myDatabase.Split("="c)(2).Split(";"c)(0)
-        TestSqlServer.Run(name, "CREATE TABLE Kinds (ID int IDENTITY(1,1) NOT NULL PRIMARY KEY, Big bigint NULL, Small smallint NULL, Tiny tinyint NULL, Flag bit NOT NULL, Amount numeric(10,3) NULL, Cash money NULL, Ratio float NULL, Part real NULL, Code varchar(10) NULL, Fixed nchar(4) NULL, Letter char(2) NULL, Notes ntext NULL, Memo text NULL, Blob varbinary(max) NULL)")
+        TestSqlServer.Run(myName, "CREATE TABLE Kinds (ID int IDENTITY(1,1) NOT NULL PRIMARY KEY, Big bigint NULL, Small smallint NULL, Tiny tinyint NULL, Flag bit NOT NULL, Amount numeric(10,3) NULL, Cash money NULL, Ratio float NULL, Part real NULL, Code varchar(10) NULL, Fixed nchar(4) NULL, Letter char(2) NULL, Notes ntext NULL, Memo text NULL, Blob varbinary(max) NULL)")
         Dim table As New SqlTable(myDatabase, "Kinds", True, "*", "", "")
         Assert.Equal(GetType(Long), table.Columns("Big").DataType)
         Dim row As DataRow = table.NewRow()
@@ -76,7 +76,7 @@ Public Class SqlTableTests
         table.Rows(0)("Qty") = 99
         table.Rows.Add(table.NewRow())
         Assert.Throws(Of DataExceptionSQL)(Sub() table.Save())
-        Assert.Equal(3L, TestSqlServer.Scalar(myDatabase.Split("="c)(2).Split(";"c)(0), "SELECT Qty FROM Items WHERE ID = 1"))
+        Assert.Equal(3L, TestSqlServer.Scalar(myName, "SELECT Qty FROM Items WHERE ID = 1"))
     End Sub
 
     <Fact>

@@ -31,7 +31,7 @@ Public Module TestSqlServer
         End Using
     End Function
 
-    ''' <summary>A new database with an Items table of three rows; returns its connection string.</summary>
+    ''' <summary>A new database with an Items table of three rows; returns its name.</summary>
     Public Function NewItemsDatabase() As String
         Dim name As String = "Test" & Guid.NewGuid().ToString("N").Substring(0, 12)
         Run("master", "CREATE DATABASE [" & name & "]")
@@ -39,7 +39,7 @@ Public Module TestSqlServer
 INSERT INTO Items (Name, Qty, Price, Sold) VALUES (N'Äpple', 3, 12.50, '2024-05-01 00:00:00.000')
 INSERT INTO Items (Name, Qty, Price, Sold) VALUES (N'Päron', 7, 8.00, '2024-06-02 00:00:00.000')
 INSERT INTO Items (Name, Qty, Price, Sold) VALUES (N'Plommon', 2, NULL, NULL)")
-        Return ConnectionString(name)
+        Return name
     End Function
 
 End Module
