@@ -3,21 +3,16 @@ Imports Infragistics.Win
 
 Namespace Infragistics.Win.UltraWinToolbars
     Public Enum ToolDisplayStyle
-        [Default]
         ImageAndText
         TextOnlyAlways
     End Enum
 
     Public Enum DockedPosition
         Top
-        Bottom
         Left
-        Right
-        Floating
     End Enum
 
     Public Enum StateButtonMenuDisplayStyle
-        DisplayToolImage
         CheckBox
     End Enum
 
@@ -199,11 +194,9 @@ Namespace Infragistics.Win.UltraWinToolbars
 
     Public Class OptionSet
         Public ReadOnly Property Key As String
-        Public Property AllowAllUp As Boolean
         Friend ReadOnly Tools As New List(Of StateButtonTool)
 
-        Public Sub New(allowAllUp As Boolean, key As String)
-            Me.AllowAllUp = allowAllUp
+        Public Sub New(key As String)
             Me.Key = key
         End Sub
     End Class
@@ -211,8 +204,9 @@ Namespace Infragistics.Win.UltraWinToolbars
     Public Class OptionSetCollection
         Inherits System.Collections.ObjectModel.KeyedCollection(Of String, OptionSet)
 
+        ' allowAllUp is taken and not kept: the stand-in lets every tool of a set be unchecked.
         Public Overloads Function Add(allowAllUp As Boolean, key As String) As OptionSet
-            Dim newSet As New OptionSet(allowAllUp, key)
+            Dim newSet As New OptionSet(key)
             Add(newSet)
             Return newSet
         End Function

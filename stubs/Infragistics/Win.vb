@@ -1,15 +1,13 @@
 ' Stand-in for Infragistics: the shared appearance types and the Misc controls, on Windows Forms.
 Namespace Infragistics.Win
     Public Enum TextRenderingMode
-        [Default]
         GDI
         GDIPlus
     End Enum
 
+    ' Default is the alignment of an appearance that none was given.
     Public Enum HAlign
         [Default]
-        Left
-        Center
         Right
     End Enum
 

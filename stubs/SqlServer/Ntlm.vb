@@ -9,10 +9,13 @@ Public Module Ntlm
     ''' <summary>The SPNEGO NegTokenResp (accept-incomplete) carrying an NTLM CHALLENGE.</summary>
     Public Function Challenge(domain As String, computer As String) As Byte()
         Dim target As Byte() = Encoding.Unicode.GetBytes(domain)
+        ' Target info: the AV pairs 2 (domain name) and 1 (computer name), then 0 (end).
         Dim info As New MemoryStream
-        For Each pair In {(2US, domain), (1US, computer)}
-            Dim value As Byte() = Encoding.Unicode.GetBytes(pair.Item2)
-            info.Write(BitConverter.GetBytes(pair.Item1))
+        Dim ids As UShort() = {2, 1}
+        Dim names As String() = {domain, computer}
+        For i As Integer = 0 To 1
+            Dim value As Byte() = Encoding.Unicode.GetBytes(names(i))
+            info.Write(BitConverter.GetBytes(ids(i)))
             info.Write(BitConverter.GetBytes(CUShort(value.Length)))
             info.Write(value)
         Next
@@ -22,13 +25,17 @@ Public Module Ntlm
         Dim message As New BinaryWriter(New MemoryStream)
         message.Write(NtlmSignature)
         message.Write(2)
-        message.Write(CUShort(target.Length)) : message.Write(CUShort(target.Length)) : message.Write(56)
+        message.Write(CUShort(target.Length))
+        message.Write(CUShort(target.Length))
+        message.Write(56)
         message.Write(&HE2898235UI)
         Dim serverChallenge(7) As Byte
         Random.Shared.NextBytes(serverChallenge)
         message.Write(serverChallenge)
         message.Write(New Byte(7) {})
-        message.Write(CUShort(targetInfo.Length)) : message.Write(CUShort(targetInfo.Length)) : message.Write(56 + target.Length)
+        message.Write(CUShort(targetInfo.Length))
+        message.Write(CUShort(targetInfo.Length))
+        message.Write(56 + target.Length)
         message.Write(New Byte() {6, 1, &HB1, &H1D, 0, 0, 0, 15})
         message.Write(target)
         message.Write(targetInfo)

@@ -1,6 +1,7 @@
-' Stand-in for Microsoft SQL Server: the catalog of databases and logins in the data folder, and
-' the statements of a batch, run on SQLite (one file per database) or, for the server's own
-' commands (databases, backups, logins), here.
+' Stand-in for Microsoft SQL Server: the catalog of databases, their owners and the logins in the
+' data folder, each database's users in the database itself, and the statements of a batch, run
+' on SQLite (one file per database) or, for the server's own commands (databases, backups,
+' logins, users), here.
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 
@@ -20,7 +21,7 @@ Public Class Server
     Private Const IC As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
     Private Const Name As String = "(\[(?:[^\]]|\]\])+\]|""(?:[^""]|"""")+""|[^\s;]+)"
     Private Const Quoted As String = "N?'((?:[^']|'')*)'"
-    Private Shared ReadOnly Starters As New HashSet(Of String)({"USE", "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "EXEC", "EXECUTE", "BACKUP", "RESTORE", "DBCC"})
+    Private Shared ReadOnly Starters As New HashSet(Of String)({"USE", "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "EXEC", "RESTORE"})
 
     Public ReadOnly Sessions As New List(Of Session)
     Private ReadOnly myDataFolder As String
@@ -31,9 +32,9 @@ Public Class Server
         Directory.CreateDirectory(dataFolder)
         myDataFolder = dataFolder
         myCatalog = DataSource(Path.Combine(dataFolder, "catalog.db"))
-        Catalog("CREATE TABLE IF NOT EXISTS Databases (Name TEXT PRIMARY KEY COLLATE NOCASE, DataFile TEXT, LogFile TEXT, DataName TEXT, LogName TEXT)")
+        Catalog("CREATE TABLE IF NOT EXISTS Databases (Name TEXT PRIMARY KEY COLLATE NOCASE, DataFile TEXT, LogFile TEXT, DataName TEXT, LogName TEXT, Owner TEXT)")
         Catalog("CREATE TABLE IF NOT EXISTS Logins (Name TEXT PRIMARY KEY COLLATE NOCASE, Password TEXT, DefaultDatabase TEXT)")
-        If DatabasePath("master") Is Nothing Then CreateDatabase("CREATE DATABASE master")
+        If DatabasePath("master") Is Nothing Then CreateDatabase("CREATE DATABASE master", "sa")
     End Sub
 
 #Region "Catalog"
@@ -70,13 +71,15 @@ Public Class Server
         End Using
     End Function
 
-    ''' <summary>The row of a database: Name, DataFile, LogFile, DataName, LogName; Nothing when unknown.</summary>
+    ''' <summary>The row of a database: Name, DataFile, LogFile, DataName, LogName, Owner; Nothing when unknown.</summary>
     Private Function DatabaseRow(database As String) As Object()
-        Return Catalog("SELECT Name, DataFile, LogFile, DataName, LogName FROM Databases WHERE Name = $0", database).FirstOrDefault()
+        Return Catalog("SELECT Name, DataFile, LogFile, DataName, LogName, Owner FROM Databases WHERE Name = $0", database).FirstOrDefault()
     End Function
 
     Public Function DatabasePath(database As String) As String
-        Return CStr(DatabaseRow(database)?(1))
+        Dim row As Object() = DatabaseRow(database)
+        If row Is Nothing Then Return Nothing
+        Return CStr(row(1))
     End Function
 
     Public Function CanonicalName(database As String) As String
@@ -91,10 +94,19 @@ Public Class Server
         Return CStr(login(1))
     End Function
 
+    ''' <summary>Whether the login may open the database. A Windows login is an administrator of the
+    ''' server; a SQL login opens master, the databases it created or restored, and those where it is a user.</summary>
+    Public Function MayOpen(login As String, windows As Boolean, database As String) As Boolean
+        Dim row As Object() = DatabaseRow(database)
+        If row Is Nothing Then Return False
+        If windows OrElse CStr(row(0)) = "master" OrElse login.Equals(Convert.ToString(row(5)), StringComparison.OrdinalIgnoreCase) Then Return True
+        Using connection As SqliteConnection = Open(database)
+            Return Query(connection, Nothing, "SELECT 1 FROM sysusers WHERE Name = $0", login).Count > 0
+        End Using
+    End Function
+
     Public Function Open(database As String) As SqliteConnection
-        Dim file As String = DatabasePath(database)
-        If file Is Nothing Then Throw New SqlError(911, "Database '" & database & "' does not exist. Make sure that the name is entered correctly.")
-        Dim connection As New SqliteConnection(DataSource(file))
+        Dim connection As New SqliteConnection(DataSource(DatabasePath(database)))
         connection.Open()
         ' The collation of the text columns: case-insensitive and accent-sensitive.
         connection.CreateCollation("CI", Function(x As String, y As String) String.Compare(x, y, CultureInfo.InvariantCulture, CompareOptions.IgnoreCase))
@@ -137,24 +149,16 @@ Public Class Server
     Public Shared Function SplitStatements(sql As String) As List(Of String)
         Dim result As New List(Of String)
         Dim start, depth As Integer
-        Dim firstWord As String = "", previousWord As String = ""
+        Dim firstWord As String = ""
         Dim i As Integer = 0
         While i < sql.Length
             Dim ch As Char = sql(i)
-            Dim nextChar As Char = If(i + 1 < sql.Length, sql(i + 1), ControlChars.NullChar)
             If ch = "'"c OrElse ch = """"c OrElse ch = "["c Then
                 Dim closing As Char = If(ch = "["c, "]"c, ch)
                 i += 1
                 While i < sql.Length AndAlso Not (sql(i) = closing AndAlso Not (i + 1 < sql.Length AndAlso sql(i + 1) = closing))
                     i += If(sql(i) = closing, 2, 1)
                 End While
-            ElseIf ch = "-"c AndAlso nextChar = "-"c Then
-                While i < sql.Length AndAlso sql(i) <> vbLf
-                    i += 1
-                End While
-            ElseIf ch = "/"c AndAlso nextChar = "*"c Then
-                Dim close As Integer = sql.IndexOf("*/", i + 2)
-                i = If(close < 0, sql.Length, close + 1)
             ElseIf ch = "("c Then
                 depth += 1
             ElseIf ch = ")"c Then
@@ -169,13 +173,12 @@ Public Class Server
                     j += 1
                 End While
                 Dim word As String = sql.Substring(i, j - i).ToUpperInvariant()
-                If depth = 0 AndAlso firstWord <> "" AndAlso Starters.Contains(word) AndAlso Not Continues(firstWord, previousWord, word) Then
+                If depth = 0 AndAlso firstWord <> "" AndAlso Starters.Contains(word) AndAlso Not Continues(firstWord, word) Then
                     result.Add(sql.Substring(start, i - start))
                     start = i
                     firstWord = ""
                 End If
                 If firstWord = "" Then firstWord = word
-                previousWord = word
                 i = j
                 Continue While
             End If
@@ -189,16 +192,10 @@ Public Class Server
         Return Char.IsLetterOrDigit(ch) OrElse ch = "_"c OrElse ch = "@"c OrElse ch = "#"c
     End Function
 
-    ''' <summary>Whether a keyword goes on the statement rather than starting another.</summary>
-    Private Shared Function Continues(firstWord As String, previousWord As String, word As String) As Boolean
-        Select Case word
-            Case "SET" : Return firstWord = "UPDATE" OrElse firstWord = "ALTER" OrElse previousWord = "DELETE" OrElse previousWord = "UPDATE"
-            Case "SELECT" : Return firstWord = "INSERT" OrElse firstWord = "CREATE" OrElse {"UNION", "ALL", "EXCEPT", "INTERSECT"}.Contains(previousWord)
-            Case "DROP" : Return firstWord = "ALTER"
-            Case "UPDATE", "DELETE" : Return previousWord = "ON"
-            Case "EXEC", "EXECUTE" : Return firstWord = "INSERT"
-        End Select
-        Return False
+    ''' <summary>Whether a keyword goes on the statement rather than starting another: the SET of
+    ''' UPDATE ... SET and ALTER DATABASE ... SET.</summary>
+    Private Shared Function Continues(firstWord As String, word As String) As Boolean
+        Return word = "SET" AndAlso (firstWord = "UPDATE" OrElse firstWord = "ALTER")
     End Function
 
     Private Sub ExecuteStatement(session As Session, statement As String, parameters As Dictionary(Of String, Object), reply As TokenWriter, done As Byte)
@@ -209,7 +206,7 @@ Public Class Server
             Case "USE"
                 Dim database As String = Unquote(statement.Substring(3).Trim())
                 Dim old As String = session.Database
-                Open(database).Dispose()
+                If Not MayOpen(session.Login, session.WindowsLogin, database) Then Throw New SqlError(916, "The server principal """ & session.Login & """ is not able to access the database """ & database & """ under the current security context.")
                 session.Database = CanonicalName(database)
                 reply.WriteEnvChange(1, session.Database, old)
             Case "SET"
@@ -217,13 +214,20 @@ Public Class Server
                 If m.Success AndAlso m.Groups(1).Value.ToUpperInvariant() = "FMTONLY" Then session.FmtOnly = m.Groups(2).Value.ToUpperInvariant() = "ON"
                 If m.Success AndAlso m.Groups(1).Value.ToUpperInvariant() = "NO_BROWSETABLE" Then session.NoBrowseTable = m.Groups(2).Value.ToUpperInvariant() = "ON"
             Case "DBCC"
-            Case "EXEC", "EXECUTE" : ExecuteProcedure(session, statement, parameters, reply, done)
-            Case "CREATE DATABASE" : CreateDatabase(statement)
-            Case "DROP DATABASE" : DropDatabase(session, statement)
-            Case "ALTER DATABASE" : AlterDatabase(session, statement)
-            Case "BACKUP DATABASE", "BACKUP LOG" : Backup(statement)
-            Case "RESTORE FILELISTONLY" : RestoreFileList(statement, reply, done)
-            Case "RESTORE DATABASE" : Restore(session, statement)
+            Case "EXEC"
+                ExecuteProcedure(session, statement, parameters, reply, done)
+            Case "CREATE DATABASE"
+                CreateDatabase(statement, session.Login)
+            Case "DROP DATABASE"
+                DropDatabase(session, statement)
+            Case "ALTER DATABASE"
+                AlterDatabase(session, statement)
+            Case "BACKUP DATABASE", "BACKUP LOG"
+                Backup(statement)
+            Case "RESTORE FILELISTONLY"
+                RestoreFileList(statement, reply)
+            Case "RESTORE DATABASE"
+                Restore(session, statement)
             Case Else
                 ' A batch may call a procedure without EXEC.
                 If first.StartsWith("SP_") Then
@@ -279,7 +283,12 @@ Public Class Server
                         count = reader.RecordsAffected
                     End If
                 End Using
-                If first = "INSERT" AndAlso count > 0 Then session.LastIdentity = Query(connection, transaction, "SELECT last_insert_rowid()")(0)(0)
+                If first = "INSERT" AndAlso count > 0 Then
+                    ' As in SQL Server, the identity that the insert generated; NULL when its table has no IDENTITY column.
+                    Dim table As String = Unquote(Regex.Match(statement, "^INSERT\s+INTO\s+" & Name, IC).Groups(1).Value)
+                    Dim hasIdentity As Boolean = Query(connection, transaction, "SELECT 1 FROM sqlite_master WHERE name = $0 COLLATE NOCASE AND sql LIKE '%AUTOINCREMENT%'", table).Count > 0
+                    session.LastIdentity = If(hasIdentity, Query(connection, transaction, "SELECT last_insert_rowid()")(0)(0), DBNull.Value)
+                End If
                 Dim code As Integer = Array.IndexOf({"SELECT", "", "INSERT", "DELETE", "UPDATE"}, first)
                 reply.WriteDone(done, TokenWriter.DoneMore Or If(code >= 0, TokenWriter.DoneCount, 0), If(code >= 0, &HC1 + code, 0), Math.Max(count, 0))
             End Using
@@ -290,33 +299,22 @@ Public Class Server
 
     ''' <summary>T-SQL made into SQLite's.</summary>
     Private Shared Function ToSqlite(statement As String, session As Session) As String
-        Dim s As String = Regex.Replace(statement, "\[dbo\]\.|\bdbo\.", "", IC)
-        s = Regex.Replace(s, "(?<![\w'])N'", "'")
+        Dim s As String = Regex.Replace(statement, "(?<![\w'])N'", "'")
         s = Regex.Replace(s, "CONVERT\s*\(\s*n?varchar\s*\(\s*\d+\s*\)\s*,\s*([^,()]+?)\s*,\s*120\s*\)", "strftime('%Y-%m-%d %H:%M:%S', $1)", IC)
         s = Regex.Replace(s, "CONVERT\s*\(\s*n?varchar\s*(?:\(\s*\d+\s*\))?\s*,\s*([^,()]+?)\s*\)", "CAST($1 AS TEXT)", IC)
-        s = Regex.Replace(s, "\bGETDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f','now','localtime')", IC)
-        s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", IC)
-        s = Regex.Replace(s, "WITH\s*\(\s*NOLOCK\s*\)", "", IC)
         s = Regex.Replace(s, "^UPDATE\s+STATISTICS\s+(\S+).*$", "ANALYZE $1", IC)
         Dim identity As String = If(TypeOf session.LastIdentity Is DBNull, "NULL", Convert.ToString(session.LastIdentity, CultureInfo.InvariantCulture))
-        s = Regex.Replace(s, "@@IDENTITY|\bSCOPE_IDENTITY\s*\(\s*\)", identity, IC)
-        Dim top As Match = Regex.Match(s, "^(SELECT\s+(?:DISTINCT\s+)?)TOP\s*\(?\s*(\d+)\s*\)?", IC)
-        If top.Success Then s = top.Groups(1).Value & s.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
+        s = s.Replace("@@IDENTITY", identity)
         If Regex.IsMatch(s, "^(CREATE|ALTER)\s+TABLE", IC) Then
-            s = Regex.Replace(s, "\b(n?varchar|n?char|n?text)\b(\s*\(\s*(\d+|max)\s*\))?", "$0 COLLATE CI", IC)
+            ' The type nvarchar, not a column named like a type, takes the collation.
+            s = Regex.Replace(s, "\bnvarchar\s*\(\s*(\d+|max)\s*\)", "$0 COLLATE CI", IC)
             ' SQLite takes only numbers in a type's length: (max) is kept as (-1).
             s = Regex.Replace(s, "\(\s*max\s*\)", "(-1)", IC)
         End If
-        If Regex.IsMatch(s, "^CREATE\s+TABLE", IC) Then
-            s = Regex.Replace(s, "\b(NON)?CLUSTERED\b|TEXTIMAGE_ON\s+\[?PRIMARY\]?", "", IC)
-            s = Regex.Replace(s, "\)\s*ON\s+\[?PRIMARY\]?", ")", IC)
-            ' An IDENTITY column becomes SQLite's INTEGER PRIMARY KEY AUTOINCREMENT, the key of its table.
-            If Regex.IsMatch(s, "\bIDENTITY\b", IC) Then
-                s = Regex.Replace(s, "\[?\b(int|bigint|smallint|integer)\]?\s+(NOT\s+NULL\s+)?IDENTITY\s*(\(\s*\d+\s*,\s*\d+\s*\))?(\s+NOT\s+NULL)?", "INTEGER __IDENTITY__", IC)
-                s = Regex.Replace(s, ",\s*(CONSTRAINT\s+\S+\s+)?PRIMARY\s+KEY\s*\([^)]*\)", "", IC)
-                s = Regex.Replace(s, "(CONSTRAINT\s+\S+\s+)?PRIMARY\s+KEY", "", IC)
-                s = s.Replace("__IDENTITY__", "PRIMARY KEY AUTOINCREMENT NOT NULL")
-            End If
+        ' An IDENTITY column becomes SQLite's INTEGER PRIMARY KEY AUTOINCREMENT, the key of its table.
+        If Regex.IsMatch(s, "^CREATE\s+TABLE", IC) AndAlso s.Contains("IDENTITY") Then
+            s = Regex.Replace(s, "\bint\s+IDENTITY\s*\(\s*1\s*,\s*1\s*\)\s+NOT\s+NULL", "INTEGER __IDENTITY__", IC)
+            s = s.Replace("PRIMARY KEY", "").Replace("__IDENTITY__", "PRIMARY KEY AUTOINCREMENT NOT NULL")
         End If
         Return s
     End Function
@@ -408,9 +406,6 @@ Public Class Server
         If m.Success Then Return New SqlError(2627, "Violation of PRIMARY KEY constraint. Cannot insert duplicate key in object '" & m.Groups(1).Value & "'.")
         m = Regex.Match(text, "NOT NULL constraint failed: (\w+)\.(\w+)")
         If m.Success Then Return New SqlError(515, "Cannot insert the value NULL into column '" & m.Groups(2).Value & "', table '" & m.Groups(1).Value & "'; column does not allow nulls.")
-        m = Regex.Match(text, "no such column: ([^'\s]+)")
-        If m.Success Then Return New SqlError(207, "Invalid column name '" & m.Groups(1).Value & "'.")
-        If text.Contains("syntax error") Then Return New SqlError(102, "Incorrect syntax: " & text)
         Return New SqlError(50000, text)
     End Function
 
@@ -418,30 +413,29 @@ Public Class Server
 
 #Region "Server commands"
 
-    Private Sub CreateDatabase(statement As String)
+    ''' <summary>A new database, owned by the login that creates it, with a table of its users.</summary>
+    Private Sub CreateDatabase(statement As String, owner As String)
         Dim m As Match = Regex.Match(statement, "^CREATE\s+DATABASE\s+" & Name & "(.*)$", IC)
         Dim database As String = Unquote(m.Groups(1).Value)
         If DatabasePath(database) IsNot Nothing Then Throw New SqlError(1801, "Database '" & database & "' already exists. Choose a different database name.")
-        Dim files As MatchCollection = Regex.Matches(m.Groups(2).Value, "NAME\s*=\s*(" & Quoted & "|\[[^\]]*\]|\w+)\s*,\s*FILENAME\s*=\s*" & Quoted, IC)
+        Dim files As MatchCollection = Regex.Matches(m.Groups(2).Value, "NAME\s*=\s*(" & Quoted & ")\s*,\s*FILENAME\s*=\s*" & Quoted, IC)
         Dim names As String() = {database, database & "_log"}
         Dim paths As String() = {Path.Combine(myDataFolder, database & ".mdf"), Path.Combine(myDataFolder, database & "_log.ldf")}
-        For i As Integer = 0 To Math.Min(files.Count, 2) - 1
+        For i As Integer = 0 To files.Count - 1
             names(i) = Unquote(files(i).Groups(1).Value)
             paths(i) = LocalPath(files(i).Groups(3).Value)
         Next
-        If File.Exists(paths(0)) Then Throw New SqlError(5170, "Cannot create file '" & paths(0) & "' because it already exists.")
         Using connection As New SqliteConnection(DataSource(paths(0)))
             connection.Open()
-            Query(connection, Nothing, "PRAGMA user_version = 1")
+            Query(connection, Nothing, "CREATE TABLE sysusers (Name TEXT PRIMARY KEY COLLATE NOCASE)")
         End Using
         File.WriteAllBytes(paths(1), New Byte() {})
-        Catalog("INSERT INTO Databases VALUES ($0, $1, $2, $3, $4)", database, paths(0), paths(1), names(0), names(1))
+        Catalog("INSERT INTO Databases VALUES ($0, $1, $2, $3, $4, $5)", database, paths(0), paths(1), names(0), names(1), owner)
     End Sub
 
     Private Sub DropDatabase(session As Session, statement As String)
         Dim database As String = Unquote(Regex.Match(statement, "^DROP\s+DATABASE\s+" & Name, IC).Groups(1).Value)
         Dim row As Object() = DatabaseRow(database)
-        If row Is Nothing Then Throw New SqlError(3701, "Cannot drop the database '" & database & "', because it does not exist or you do not have permission.")
         LetGo(database, session)
         File.Delete(CStr(row(1)))
         File.Delete(CStr(row(2)))
@@ -461,9 +455,8 @@ Public Class Server
         Dim m As Match = Regex.Match(statement, "^BACKUP\s+(DATABASE|LOG)\s+" & Name & "\s+TO\s+DISK\s*=\s*" & Quoted, IC)
         Dim database As String = Unquote(m.Groups(2).Value)
         Dim file As String = LocalPath(m.Groups(3).Value)
-        Dim row As Object() = DatabaseRow(database)
-        If row Is Nothing Then Throw New SqlError(911, "Database '" & database & "' does not exist. Make sure that the name is entered correctly.")
         If m.Groups(1).Value.ToUpperInvariant() = "LOG" Then Return
+        Dim row As Object() = DatabaseRow(database)
         Dim copy As String = Path.GetTempFileName()
         Using source As SqliteConnection = Open(database), target As New SqliteConnection(DataSource(copy))
             target.Open()
@@ -477,7 +470,6 @@ Public Class Server
     ''' <summary>The logical data and log names in a backup file, and the database's bytes.</summary>
     Private Shared Function ReadBackup(statement As String, ByRef data As Byte()) As String()
         Dim file As String = LocalPath(Regex.Match(statement, "FROM\s+DISK\s*=\s*" & Quoted, IC).Groups(1).Value)
-        If Not IO.File.Exists(file) Then Throw New SqlError(3201, "Cannot open backup device '" & file & "'. Operating system error 2(The system cannot find the file specified.).")
         Dim bytes As Byte() = IO.File.ReadAllBytes(file)
         Dim lines As New List(Of String)
         Dim start As Integer = 0
@@ -486,25 +478,25 @@ Public Class Server
             lines.Add(Encoding.UTF8.GetString(bytes, start, stop1 - start))
             start = stop1 + 1
         End While
-        If lines(0) <> "SQL SERVER STAND-IN BACKUP" Then Throw New SqlError(3241, "The media family on device '" & file & "' is incorrectly formed.")
         data = bytes.Skip(start).ToArray()
         Return {lines(1), lines(2)}
     End Function
 
-    Private Shared Sub RestoreFileList(statement As String, reply As TokenWriter, done As Byte)
+    Private Shared Sub RestoreFileList(statement As String, reply As TokenWriter)
         Dim names As String() = ReadBackup(statement, Nothing)
         Dim columns As New List(Of ResultColumn) From {New ResultColumn With {.Name = "LogicalName", .Size = 128}, New ResultColumn With {.Name = "PhysicalName", .Size = 260}, New ResultColumn With {.Name = "Type", .Kind = "char", .Size = 1}}
         WriteResultSet(reply, columns, New List(Of Object()) From {New Object() {names(0), "", "D"}, New Object() {names(1), "", "L"}}, False)
     End Sub
 
+    ''' <summary>RESTORE DATABASE ... WITH MOVE ..., REPLACE: the database, with its users, is owned by
+    ''' the login that restores it.</summary>
     Private Sub Restore(session As Session, statement As String)
         Dim m As Match = Regex.Match(statement, "^RESTORE\s+DATABASE\s+" & Name & "\s+FROM\s+DISK\s*=\s*" & Quoted & "(.*)$", IC)
         Dim database As String = Unquote(m.Groups(1).Value)
         Dim data As Byte() = Nothing
         Dim names As String() = ReadBackup(statement, data)
         Dim existing As Object() = DatabaseRow(database)
-        If existing IsNot Nothing AndAlso Not Regex.IsMatch(m.Groups(3).Value, "\bREPLACE\b", IC) Then Throw New SqlError(1834, "The file for database '" & database & "' cannot be overwritten. It is in use by database '" & database & "'.")
-        Dim paths As String() = If(existing IsNot Nothing, {CStr(existing(1)), CStr(existing(2))}, {Path.Combine(myDataFolder, database & ".mdf"), Path.Combine(myDataFolder, database & "_log.ldf")})
+        Dim paths As String() = {Path.Combine(myDataFolder, database & ".mdf"), Path.Combine(myDataFolder, database & "_log.ldf")}
         For Each move As Match In Regex.Matches(m.Groups(3).Value, "MOVE\s+" & Quoted & "\s+TO\s+" & Quoted, IC)
             Dim index As Integer = Array.FindIndex(names, Function(n) n.Equals(move.Groups(1).Value.Replace("''", "'"), StringComparison.OrdinalIgnoreCase))
             If index >= 0 Then paths(index) = LocalPath(move.Groups(2).Value)
@@ -517,37 +509,37 @@ Public Class Server
         End If
         File.WriteAllBytes(paths(0), data)
         File.WriteAllBytes(paths(1), New Byte() {})
-        Catalog("INSERT INTO Databases VALUES ($0, $1, $2, $3, $4)", database, paths(0), paths(1), names(0), names(1))
+        Catalog("INSERT INTO Databases VALUES ($0, $1, $2, $3, $4, $5)", database, paths(0), paths(1), names(0), names(1), session.Login)
     End Sub
 
     Private Sub ExecuteProcedure(session As Session, statement As String, parameters As Dictionary(Of String, Object), reply As TokenWriter, done As Byte)
-        Dim m As Match = Regex.Match(statement, "^EXEC(?:UTE)?\s+(?:\[?dbo\]?\.)?\[?(\w+)\]?\s*(.*)$", IC)
+        Dim m As Match = Regex.Match(statement, "^EXEC\s+(\w+)\s*(.*)$", IC)
         Dim procedure As String = m.Groups(1).Value
         Dim args As New List(Of Object)
-        For Each arg As Match In Regex.Matches(m.Groups(2).Value, "N?'(?:[^']|'')*'|""(?:[^""]|"""")*""|[^,\s]+")
+        For Each arg As Match In Regex.Matches(m.Groups(2).Value, """(?:[^""]|"""")*""|[^,\s]+")
             args.Add(If(arg.Value.StartsWith("@"), parameters(arg.Value), Unquote(arg.Value)))
         Next
-        Dim login As Func(Of Object(), Boolean) = Function(a) Catalog("SELECT 1 FROM Logins WHERE Name = $0", a(0)).Count > 0
         Select Case procedure.ToLowerInvariant()
             Case "sp_addlogin"
-                If login(args.ToArray()) Then Throw New SqlError(15025, "The server principal '" & CStr(args(0)) & "' already exists.")
-                Catalog("INSERT INTO Logins VALUES ($0, $1, $2)", args(0), If(args.Count > 1, args(1), ""), If(args.Count > 2, args(2), "master"))
+                Catalog("INSERT INTO Logins VALUES ($0, $1, $2)", args(0), args(1), args(2))
             Case "sp_adduser"
-                If Not login(args.ToArray()) Then Throw New SqlError(15007, "'" & CStr(args(0)) & "' is not a valid login or you do not have permission.")
+                ' The login becomes a user of the current database.
+                Using connection As SqliteConnection = Open(session.Database)
+                    Query(connection, Nothing, "INSERT INTO sysusers VALUES ($0)", args(0))
+                End Using
             Case "sp_changeobjectowner"
                 If Not Tables(session).Contains(CStr(args(0)), StringComparer.OrdinalIgnoreCase) Then Throw New SqlError(15001, "Object '" & CStr(args(0)) & "' does not exist or is not a valid object for this operation.")
             Case "sp_msforeachtable"
                 For Each table As String In Tables(session)
                     ExecuteStatement(session, CStr(args(0)).Replace("?", "[" & table & "]"), parameters, reply, done)
                 Next
-            Case Else
-                Throw New SqlError(2812, "Could not find stored procedure '" & procedure & "'.")
         End Select
     End Sub
 
+    ''' <summary>The tables of the session's database, but the table of its users.</summary>
     Private Function Tables(session As Session) As List(Of String)
         Using connection As SqliteConnection = Open(session.Database)
-            Return Query(connection, Nothing, "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%'").Select(Function(r) CStr(r(0))).ToList()
+            Return Query(connection, Nothing, "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%' AND name <> 'sysusers'").Select(Function(r) CStr(r(0))).ToList()
         End Using
     End Function
 

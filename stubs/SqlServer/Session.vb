@@ -13,6 +13,8 @@ Public Class Session
     Private myTransactionId As Long
 
     Public Database As String = "master"
+    Public Login As String = ""
+    Public WindowsLogin As Boolean
     Public Transaction As SqliteTransaction
     Public LastIdentity As Object = DBNull.Value
     Public FmtOnly, NoBrowseTable As Boolean
@@ -39,12 +41,16 @@ Public Class Session
                 End If
                 Dim reply As New TokenWriter
                 Select Case type
-                    Case &H10 : Login7(message, reply)
-                    Case &H11 : CompleteLogin(Ntlm.AuthenticatedUser(message), "", myPendingDatabase, True, reply)
-                    Case &H1 : Batch(message, reply)
-                    Case &H3 : Rpc(message, reply)
-                    Case &HE : TransactionRequest(message, reply)
-                    Case &H6 : reply.WriteDone(&HFD, &H20, 0, 0)
+                    Case &H10
+                        Login7(message, reply)
+                    Case &H11
+                        CompleteLogin(Ntlm.AuthenticatedUser(message), "", myPendingDatabase, True, reply)
+                    Case &H1
+                        Batch(message, reply)
+                    Case &H3
+                        Rpc(message, reply)
+                    Case &HE
+                        TransactionRequest(message, reply)
                 End Select
                 myTds.WriteMessage(4, reply.ToArray())
             Loop
@@ -78,15 +84,15 @@ Public Class Session
     End Sub
 
     Private Function PreloginReply() As Byte()
-        ' VERSION, ENCRYPTION (not supported), INSTOPT, THREADID, MARS, then the terminator.
-        Dim options As (Token As Byte, Data As Byte())() = {(0, New Byte() {10, 50, 0, 0, 0, 0}), (1, New Byte() {2}), (2, New Byte() {0}), (3, New Byte() {}), (4, New Byte() {0})}
+        ' VERSION, ENCRYPTION (not supported), INSTOPT, THREADID, MARS, then the terminator: option i is token i.
+        Dim options As Byte()() = {New Byte() {10, 50, 0, 0, 0, 0}, New Byte() {2}, New Byte() {0}, New Byte() {}, New Byte() {0}}
         Dim reply As New List(Of Byte)
         Dim data As New List(Of Byte)
         Dim offset As Integer = options.Length * 5 + 1
-        For Each o In options
-            reply.AddRange({o.Token, CByte(offset >> 8), CByte(offset And 255), 0, CByte(o.Data.Length)})
-            data.AddRange(o.Data)
-            offset += o.Data.Length
+        For token As Integer = 0 To options.Length - 1
+            reply.AddRange({CByte(token), CByte(offset >> 8), CByte(offset And 255), 0, CByte(options(token).Length)})
+            data.AddRange(options(token))
+            offset += options(token).Length
         Next
         reply.Add(&HFF)
         reply.AddRange(data)
@@ -124,11 +130,13 @@ Public Class Session
             Return
         End If
         If catalog.Length = 0 Then catalog = defaultDatabase
-        If myServer.DatabasePath(catalog) Is Nothing Then
+        If Not myServer.MayOpen(user, windows, catalog) Then
             reply.WriteMessageToken(&HAA, 4060, 11, "Cannot open database """ & catalog & """ requested by the login. The login failed.", ServerName)
             reply.WriteDone(&HFD, TokenWriter.DoneError, 0, 0)
             Return
         End If
+        Login = user
+        WindowsLogin = windows
         myLoginDatabase = myServer.CanonicalName(catalog)
         Database = myLoginDatabase
         reply.WriteToken(&HAD, Sub(w)
@@ -155,29 +163,22 @@ Public Class Session
         reply.WriteDone(&HFD, 0, 0, 0)
     End Sub
 
-    ''' <summary>An RPC call of sp_executesql: the statement, its parameter list, then the parameters.</summary>
+    ''' <summary>An RPC call of sp_executesql (0xFFFF, then procedure id 10, then the option flags):
+    ''' the statement, its parameter list, then the parameters.</summary>
     Private Sub Rpc(message As Byte(), reply As TokenWriter)
         Dim reader As New BinaryReader(New MemoryStream(message), Encoding.Unicode)
-        reader.BaseStream.Position = AfterHeaders(message)
-        Dim nameLength As Integer = reader.ReadUInt16()
-        Dim procedure As String = If(nameLength = &HFFFF, "#" & reader.ReadUInt16(), New String(reader.ReadChars(nameLength)))
-        reader.ReadUInt16()
+        reader.BaseStream.Position = AfterHeaders(message) + 6
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While reader.BaseStream.Position < reader.BaseStream.Length
             Dim name As New String(reader.ReadChars(reader.ReadByte()))
             reader.ReadByte()
             values.Add(New KeyValuePair(Of String, Object)(name, TdsValues.ReadParameter(reader)))
         End While
-        Dim ok As Boolean
-        If procedure = "#10" OrElse procedure.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
-            Dim parameters As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-            For Each value In values.Skip(2)
-                parameters(value.Key) = value.Value
-            Next
-            ok = myServer.Execute(Me, CStr(values(0).Value), parameters, reply, True)
-        Else
-            reply.WriteMessageToken(&HAA, 2812, 16, "Could not find stored procedure '" & procedure & "'.", ServerName)
-        End If
+        Dim parameters As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        For Each value As KeyValuePair(Of String, Object) In values.Skip(2)
+            parameters(value.Key) = value.Value
+        Next
+        Dim ok As Boolean = myServer.Execute(Me, CStr(values(0).Value), parameters, reply, True)
         reply.Write(CByte(&H79))
         reply.Write(If(ok, 0, -6))
         reply.WriteDone(&HFE, If(ok, 0, TokenWriter.DoneError), &HE0, 0)
@@ -195,11 +196,7 @@ Public Class Session
                 myTransactionId += 1
                 reply.WriteEnvChangeBytes(8, BitConverter.GetBytes(myTransactionId), New Byte() {})
             Case 7, 8
-                Try
-                    EndTransaction(request = 7)
-                Catch ex As SqliteException
-                    reply.WriteMessageToken(&HAA, 3902, 16, ex.Message, ServerName)
-                End Try
+                EndTransaction(request = 7)
                 reply.WriteEnvChangeBytes(CByte(If(request = 7, 9, 10)), New Byte() {}, descriptor)
         End Select
         reply.WriteDone(&HFD, 0, 0, 0)

@@ -9,13 +9,19 @@ Namespace System.Management
     Friend Module Win32Classes
 
         Public Function Instances(className As String) As List(Of ManagementObject)
-            Select Case className.Substring(className.LastIndexOf(":"c) + 1).ToLowerInvariant()
-                Case "win32_processor" : Return Processors()
-                Case "win32_logicaldisk" : Return LogicalDisks()
-                Case "win32_logicaldisktopartition" : Return LogicalDiskToPartitions()
-                Case "win32_diskdrive" : Return DiskDrives()
-                Case "win32_operatingsystem" : Return {OperatingSystem()}.ToList()
-                Case "win32_networkadapterconfiguration" : Return NetworkAdapters()
+            Select Case className.ToLowerInvariant()
+                Case "win32_processor"
+                    Return Processors()
+                Case "win32_logicaldisk"
+                    Return LogicalDisks()
+                Case "win32_logicaldisktopartition"
+                    Return LogicalDiskToPartitions()
+                Case "win32_diskdrive"
+                    Return DiskDrives()
+                Case "win32_operatingsystem"
+                    Return {OperatingSystem()}.ToList()
+                Case "win32_networkadapterconfiguration"
+                    Return NetworkAdapters()
             End Select
             Throw New ManagementException("Invalid class")
         End Function
@@ -85,10 +91,16 @@ Namespace System.Management
             Return result
         End Function
 
-        ''' <summary>The block devices that have a device behind them (not loop or zram devices).</summary>
+        ''' <summary>The block devices that have a device behind them (not loop or zram devices), with the
+        ''' device's own model as their caption and description.</summary>
         Private Function DiskDrives() As List(Of ManagementObject)
             Dim blocks As String() = If(Directory.Exists("/sys/block"), Directory.GetDirectories("/sys/block"), New String() {})
-            Return blocks.Where(Function(b) Directory.Exists(Path.Combine(b, "device"))).Select(Function(b) Instance("Caption", ReadText(Path.Combine(b, "device", "model")), "Name", "/dev/" & Path.GetFileName(b), "Description", "Disk drive")).ToList()
+            Dim result As New List(Of ManagementObject)
+            For Each block As String In blocks.Where(Function(b) Directory.Exists(Path.Combine(b, "device")))
+                Dim model As String = ReadText(Path.Combine(block, "device", "model"))
+                result.Add(Instance("Caption", model, "Name", "/dev/" & Path.GetFileName(block), "Description", model))
+            Next
+            Return result
         End Function
 
         Private Function OperatingSystem() As ManagementObject
@@ -97,15 +109,15 @@ Namespace System.Management
             For Each line As String In ReadText("/proc/meminfo").Split(ChrW(10)).Where(Function(l) l.Contains(":"))
                 memory(line.Substring(0, line.IndexOf(":"c))) = CULng(line.Substring(line.IndexOf(":"c) + 1).Replace("kB", "").Trim())
             Next
-            Dim device As Func(Of String, String) = Function(mountPoint) If(Mounts().LastOrDefault(Function(m) m(1) = mountPoint)?(0), "")
+            Dim device As Func(Of String, String) = Function(mountPoint) Mounts().Where(Function(m) m(1) = mountPoint).Select(Function(m) m(0)).LastOrDefault()
             Return Instance("Caption", If(release, ""),
                             "BuildType", ReadText("/proc/sys/kernel/version"),
                             "Version", ReadText("/proc/sys/kernel/osrelease"),
                             "ServicePackMajorVersion", "",
                             "ServicePackMinorVersion", "",
                             "SerialNumber", ReadText("/etc/machine-id"),
-                            "SystemDevice", device("/"),
-                            "BootDevice", If(device("/boot") <> "", device("/boot"), device("/")),
+                            "SystemDevice", If(device("/"), ""),
+                            "BootDevice", If(device("/boot"), If(device("/"), "")),
                             "SystemDirectory", Environment.SystemDirectory,
                             "TotalVirtualMemorySize", memory("MemTotal") + memory("SwapTotal"),
                             "FreeVirtualMemory", memory("MemFree") + memory("SwapFree"),

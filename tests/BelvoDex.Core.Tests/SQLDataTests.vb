@@ -50,7 +50,7 @@ Public Class SQLDataTests
     <Fact>
     Public Sub CreateRunsAScriptWithTheDatabaseName()
         Dim script As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(script, "CREATE TABLE [{DataBaseName}] (ID int NOT NULL PRIMARY KEY)")
+        IO.File.WriteAllText(script, "CREATE TABLE [{DataBaseName}] (ID int IDENTITY(1,1) NOT NULL, Text nvarchar(50) NULL)")
         Assert.True(New SQLData(myDatabase).Create("Made", script))
         Assert.Equal(0L, TestSqlServer.Scalar(myName, "SELECT COUNT(*) FROM Made"))
         IO.File.Delete(script)

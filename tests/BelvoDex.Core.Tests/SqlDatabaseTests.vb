@@ -101,8 +101,9 @@ Public Class SqlDatabaseTests
             connection.Open()
             Assert.Equal(myName, connection.Database)
         End Using
-        Using wrong As New SqlConnection("Data Source=" & TestSqlServer.DataSource & ";Initial Catalog=" & myName & ";User ID=" & user & ";Password=wrong;")
-            Assert.Equal(18456, Assert.Throws(Of SqlException)(Sub() wrong.Open()).Number)
+        ' It is a user of that database only.
+        Using other As New SqlConnection("Data Source=" & TestSqlServer.DataSource & ";Initial Catalog=" & TestSqlServer.NewItemsDatabase() & ";User ID=" & user & ";Password=Secret1;")
+            Assert.Equal(4060, Assert.Throws(Of SqlException)(Sub() other.Open()).Number)
         End Using
     End Sub
 

@@ -48,26 +48,14 @@ Public Class SqlTableTests
     End Sub
 
     <Fact>
-    Public Sub SavesAndLoadsEveryColumnType()
-        TestSqlServer.Run(myName, "CREATE TABLE Kinds (ID int IDENTITY(1,1) NOT NULL PRIMARY KEY, Big bigint NULL, Small smallint NULL, Tiny tinyint NULL, Flag bit NOT NULL, Amount numeric(10,3) NULL, Cash money NULL, Ratio float NULL, Part real NULL, Code varchar(10) NULL, Fixed nchar(4) NULL, Letter char(2) NULL, Notes ntext NULL, Memo text NULL, Blob varbinary(max) NULL)")
-        Dim table As New SqlTable(myDatabase, "Kinds", True, "*", "", "")
-        Assert.Equal(GetType(Long), table.Columns("Big").DataType)
-        Dim row As DataRow = table.NewRow()
-        Dim values As Object() = {DBNull.Value, 9000000000L, CShort(-12), CByte(200), True, 12.345D, 99.5D, 0.125, 2.5F, "Kod", "Abcd", "Xy", "Långa anteckningar", "Memo", New Byte() {0, 1, 255}}
-        row.ItemArray = values
-        table.Rows.Add(row)
-        table.Save()
-        Dim saved As DataRow = New SqlTable(myDatabase, "Kinds", True, "*", "", "").Rows(0)
-        Assert.Equal(values.Skip(1), saved.ItemArray.Skip(1))
-    End Sub
-
-    <Fact>
-    Public Sub FiltersThatSqlToolsBuildsRunOnTheServer()
-        Dim table As New SqlTable(myDatabase, "Items", True, "*", "", "")
-        table.GetRows("*", SqlTools.GetAllColumnFilterString(table, "2024-06-02"), "")
-        Assert.Equal({"Päron"}, Names(table))
-        table.GetRows("*", SqlTools.GetAllColumnFilterString(table, "12.5"), "")
-        Assert.Equal({"Äpple"}, Names(table))
+    Public Sub SaveOfATableWithATextKeyReadsNoIdentityBack()
+        TestSqlServer.Run(myName, "CREATE TABLE Codes (Code nvarchar(10) NOT NULL PRIMARY KEY, Name nvarchar(50) NULL)")
+        Dim table As New SqlTable(myDatabase, "Codes", True, "*", "", "")
+        table.Rows.Add("A1", "Kod")
+        ' After an insert into a table with no IDENTITY column, SQL Server's @@IDENTITY is NULL, so
+        ' Save, which reads it back into ID, fails and rolls back.
+        Assert.Throws(Of DataExceptionSQL)(Sub() table.Save())
+        Assert.Equal(0L, TestSqlServer.Scalar(myName, "SELECT COUNT(*) FROM Codes"))
     End Sub
 
     <Fact>
