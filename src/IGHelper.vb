@@ -419,10 +419,7 @@ Public Class IGHelper
 
                 If Not onlySelected Then
                     For Each row As Infragistics.Win.UltraWinGrid.UltraGridRow In grid.Rows
-                        ' row.Index picks table rows by position, so this matches only while grid
-                        ' rows are in table order. The selected path uses each row's ListObject
-                        ' instead.
-                        table.ImportRow(grid.DataSource.Rows(row.Index))
+                        table.ImportRow(DirectCast(row.ListObject, DataRowView).Row)
                     Next
                 Else
                     For Each row As Infragistics.Win.UltraWinGrid.UltraGridRow In grid.Selected.Rows

@@ -40,9 +40,10 @@ Public Class SQLData
                     ' message, so "... 'ID' ..." gives ID.
                     colName = ex.Message.Substring(ex.Message.IndexOf("'") + 1, ex.Message.LastIndexOf("'") - (ex.Message.IndexOf("'") + 1))
                     If dt.Columns(colName).AutoIncrement Then
-                        ' This writes 0 into the caller's own row, so the auto-increment column
-                        ' passes the null check when the row is imported again.
-                        row(colName) = 0
+                        ' This writes a placeholder of its own, below zero, into the caller's row, so
+                        ' the auto-increment column passes the null check and the key when the row
+                        ' is imported again. The INSERT leaves the column out.
+                        row(colName) = -dt.Rows.Count - 1
                         dt.ImportRow(row)
                     Else
                         Throw New DataException("Column '" & colName & "' does not allow Null!", Nothing, ex)

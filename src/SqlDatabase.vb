@@ -69,9 +69,9 @@ Public Class SqlDatabase
         Dim CreateTable As SqlTable
 
         Try
-            ' The first non-empty name is remembered for the instance, and later calls with an
-            ' empty name fall back to it.
-            If myDatabaseName.Length = 0 And databaseName.Length > 0 Then myDatabaseName = databaseName
+            ' The first non-empty name is remembered for the instance, cleaned, and later calls
+            ' with an empty name fall back to it.
+            If myDatabaseName.Length = 0 And databaseName.Length > 0 Then myDatabaseName = CheckDatabaseNameForIllegalCharacters(databaseName)
             If databaseName.Length = 0 And myDatabaseName.Length > 0 Then
                 databaseName = myDatabaseName
             Else
@@ -635,7 +635,7 @@ Public Class SqlDatabase
                 row("Vat3AccountNumber") = 2630
                 row("ReceiptLogoFontSize") = 25
                 settingsTable.Rows.Add(row)
-                settingsTable.Save(False)
+                settingsTable.Save(True)
             End If
             Dim HighestVersion As Integer = GetHighestFolderID(My.Application.Info.DirectoryPath & "\Data\Updates")
             result = True

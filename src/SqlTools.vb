@@ -25,7 +25,7 @@ Public Class SqlTools
                 If columns.Length > 0 Then
                     For n As Integer = 0 To columns.Length - 1
                         If columns(n).Trim.Length > 0 Then
-                            cell = cell + columns(n) + "#"
+                            cell = cell + If(n Mod 2 = 0, columns(n).Trim, columns(n)) + "#"
                         End If
                     Next
                     rows = cell.Split(New Char() {"#"c})
@@ -249,7 +249,8 @@ Public Class SqlTools
             Next
         Next
 
-        Return result
+        ' Merge appends a row that matched in two columns twice, so each row comes back once.
+        Return New DataView(result).ToTable(True)
     End Function
 
 End Class

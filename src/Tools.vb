@@ -215,7 +215,7 @@ Public Class Tools
             For Each p As Process In processes
                 If regex.IsMatch(p.ProcessName) Then
                     Try
-                        Dim process As New RunningProcess(CInt(p.WorkingSet64), p.ProcessName, p.StartTime.ToString)
+                        Dim process As New RunningProcess(CInt(p.WorkingSet64 \ 1024), p.ProcessName, p.StartTime.ToString)
                         list.Add(process)
 
                         If p.StartTime < BootTime And p.StartTime > "2010-01-01" Then
@@ -228,7 +228,7 @@ Public Class Tools
                 End If
             Next
 
-            list.Sort() 'Sorted through RunningProcess.CompareTo
+            list.Sort() 'Sorted through RunningProcess.CompareTo, largest first
 
             Dim br As String = "<br />"
             Dim start As String = "<span style='color:#666666; margin-top:5px;'>"
@@ -259,7 +259,7 @@ Public Class Tools
 
 
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-            Return Not Me.Memory.CompareTo(DirectCast(obj, RunningProcess).Memory)
+            Return -Me.Memory.CompareTo(DirectCast(obj, RunningProcess).Memory)
         End Function
     End Class
 

@@ -153,10 +153,12 @@ Public Class IGHelperGridTests
 
     <Fact>
     Public Sub GetSourceTableRowsCopiesAllOrTheSelectedRows()
+        IGHelper.Grid.Filter(myGrid, "pear")
         Dim all As New SqlTable()
         all.Merge(myTable.Clone())
         IGHelper.Grid.GetSourceTableRows(myGrid, all)
-        Assert.Equal(4, all.Rows.Count)
+        Assert.Equal({"Green pear", "O'Neil pear"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))))
+        IGHelper.Grid.Filter(myGrid, "")
 
         myGrid.Rows(1).Selected = True
         myGrid.Rows(3).Selected = True

@@ -37,9 +37,11 @@ Public Class SQLDataTests
         table.Columns.Add("Name", GetType(String))
         table.Columns.Add("Qty", GetType(Integer))
         table.Rows.Add(DBNull.Value, "Kiwi", 4)
+        table.Rows.Add(DBNull.Value, "Melon", 1)
         Dim saved As SqlTable = New SQLData(myDatabase).Save(table)
-        Assert.Equal(4, saved.ID)
+        Assert.Equal(5, saved.ID)
         Assert.Equal("Kiwi", TestSqlServer.Scalar(myName, "SELECT Name FROM Items WHERE ID = 4"))
+        Assert.Equal("Melon", TestSqlServer.Scalar(myName, "SELECT Name FROM Items WHERE ID = 5"))
 
         table.Rows.Clear()
         table.Rows.Add(9, DBNull.Value, 1)

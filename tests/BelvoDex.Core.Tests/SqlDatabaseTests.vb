@@ -44,6 +44,7 @@ Public Class SqlDatabaseTests
     Public Sub CreateCleansTheNameAndRequiresNames()
         Dim name As String = New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "Åkers Bygg & Co. " & myName)
         Assert.Equal("AkersByggCo" & myName, name)
+        Assert.Equal(name & "(1)", New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "Åkers Bygg & Co. " & myName))
         ' A database of that name elsewhere: the server says it exists, and Create takes the next name.
         TestSqlServer.Run("master", "CREATE DATABASE [" & myName & "]")
         Assert.Equal(myName & "(1)", New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, myName))
@@ -56,13 +57,13 @@ Public Class SqlDatabaseTests
         Dim database As New SqlDatabase
         database.Create(TestSqlServer.DataSource, myDataPath, myName)
         TestSqlServer.Run(myName, "DELETE FROM SettingsTable")
+        WriteUpdate(2, "CREATE TABLE Two (ID int NOT NULL PRIMARY KEY)")
         Assert.True(database.Update(database.ConnectionString))
         Dim settings As New SqlTable(database.ConnectionString, "SettingsTable", "SELECT * FROM SettingsTable")
-        Assert.Equal(1, CInt(settings.Rows(0)("DatabaseVersion")))
+        Assert.Equal(2, CInt(settings.Rows(0)("DatabaseVersion")))
         Assert.Equal(1910, CInt(settings.Rows(0)("CashAccountNumber")))
         Assert.Equal("Välkommen", settings.Rows(0)("CashWelcomeMessage"))
 
-        WriteUpdate(2, "CREATE TABLE Two (ID int NOT NULL PRIMARY KEY)")
         WriteUpdate(3, "SELECT * FROM Missing")
         WriteUpdate(4, "CREATE TABLE Four (ID int NOT NULL PRIMARY KEY)")
         Dim once As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, myName & ".sql")
@@ -137,10 +138,11 @@ Public Class SqlDatabaseTests
     <Fact>
     Public Sub RemoveDropsTheDatabase()
         Dim database As New SqlDatabase
-        database.Create(TestSqlServer.DataSource, myDataPath, myName)
-        Assert.True(New SqlDatabase().Remove(TestSqlServer.DataSource, myName))
-        Assert.Equal(4060, Assert.Throws(Of SqlException)(Function() TestSqlServer.Scalar(myName, "SELECT 1")).Number)
-        Assert.False(New SqlDatabase().Remove(TestSqlServer.DataSource, myName))
+        Dim name As String = database.Create(TestSqlServer.DataSource, myDataPath, "Bod & Co " & myName)
+        ' With no name, the database that this instance created.
+        Assert.True(database.Remove(TestSqlServer.DataSource))
+        Assert.Equal(4060, Assert.Throws(Of SqlException)(Function() TestSqlServer.Scalar(name, "SELECT 1")).Number)
+        Assert.False(New SqlDatabase().Remove(TestSqlServer.DataSource, name))
     End Sub
 
     <Fact>

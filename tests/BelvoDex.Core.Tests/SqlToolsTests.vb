@@ -25,6 +25,7 @@ Public Class SqlToolsTests
     Public Sub GetAllColumnFilterStringKeepsAQuotedPhraseAndDoublesQuotes()
         Dim table As SqlTable = MakeTable()
         Assert.StartsWith("Name LIKE '%red pear%' AND Name LIKE '%%'", SqlTools.GetAllColumnFilterString(table, """red pear"""))
+        Assert.StartsWith("Name LIKE '%green apple%' AND Name LIKE '%pressed%'", SqlTools.GetAllColumnFilterString(table, """green apple"" pressed"))
         Assert.StartsWith("Name LIKE '%O''Neil%'", SqlTools.GetAllColumnFilterString(table, "O'Neil"))
         Assert.Equal("", SqlTools.GetAllColumnFilterString(table, ""))
     End Sub
@@ -38,6 +39,16 @@ Public Class SqlToolsTests
         Dim words As DataTable = SqlTools.FilterString("pear 7", MakeTable())
         Assert.Equal(1, words.Rows.Count)
         Assert.Equal("Green pear", words.Rows(0)("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub FilterStringGivesARowThatMatchesInTwoColumnsOnce()
+        Dim table As New DataTable
+        table.Columns.Add("Name", GetType(String))
+        table.Columns.Add("Category", GetType(String))
+        table.Rows.Add("Fruit salad", "Fruit")
+        table.Rows.Add("Carrot", "Vegetable")
+        Assert.Equal(1, SqlTools.FilterString("fruit", table).Rows.Count)
     End Sub
 
 End Class

@@ -73,7 +73,14 @@ Public Class ToolsTests
 
     <Fact>
     Public Sub ProcessInfoEventLogAndIs64()
-        Assert.Contains(Process.GetCurrentProcess().ProcessName, Tools.GetProcessInfo())
+        Dim info As String = Tools.GetProcessInfo()
+        Dim current As Process = Process.GetCurrentProcess()
+        Assert.Contains(current.ProcessName, info)
+        ' Each process's memory in kB, largest first.
+        Dim memory As Long() = Text.RegularExpressions.Regex.Matches(info, "<br />([^<]+) <span").Cast(Of Text.RegularExpressions.Match).Select(Function(m) Long.Parse(m.Groups(1).Value, Globalization.NumberStyles.AllowThousands)).ToArray()
+        Assert.Equal(memory.OrderByDescending(Function(m) m), memory)
+        Dim own As Long = Long.Parse(Text.RegularExpressions.Regex.Match(info, "<br />([^<]+) <span[^>]*>kB</span> " & current.ProcessName & " ").Groups(1).Value, Globalization.NumberStyles.AllowThousands)
+        Assert.InRange(own, current.WorkingSet64 \ 2048, current.WorkingSet64 \ 512)
         Assert.Equal(Environment.Is64BitProcess, Tools.Is64())
 
         Dim message As String = "Test " & Guid.NewGuid().ToString()
