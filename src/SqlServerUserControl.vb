@@ -53,6 +53,7 @@ Public Class SqlServerUserControl
                     UserNameTextBox.Text = key.GetValue("SqlUserName", "")
                     PasswordTextBox.Text = key.GetValue("SqlPassword", "")
                     IntegratedRadioButton.Checked = key.GetValue("SqlIntegratedSecurity", True)
+                    AuthenticateSQLRadioButton.Checked = Not IntegratedRadioButton.Checked
                     DatabasePathTextBox.Text = key.GetValue("SqlDatabasePath", myDefaultDatabasePath)
 
 
@@ -80,7 +81,7 @@ Public Class SqlServerUserControl
                     For ServerNo As Integer = 0 To SQLServers.Count - 1
                         ServerNameComboBox.Items.Add(SQLServers(ServerNo))
 
-                        If SQLServers(ServerNo).Contains("SQLEXPRESS") Then ServerNameComboBox.SelectedIndex = ServerNo
+                        If SQLServers(ServerNo).Contains("SQLEXPRESS") Then ServerNameComboBox.SelectedIndex = ServerNameComboBox.Items.Count - 1
                     Next
 
                     ''Om det finns en defaultinställning i registret går den före detta
@@ -102,6 +103,7 @@ Public Class SqlServerUserControl
                     UserNameTextBox.Text = GetRegistryValue("SqlUserName", "", "")
                     PasswordTextBox.Text = GetRegistryValue("SqlPassword", "", "")
                     IntegratedRadioButton.Checked = GetRegistryValue("SqlIntegratedSecurity", True, "")
+                    AuthenticateSQLRadioButton.Checked = Not IntegratedRadioButton.Checked
 
                 End If
 
@@ -223,7 +225,7 @@ Public Class SqlServerUserControl
 
                 If key IsNot Nothing Then
                     UltraGroupBox1.Visible = False
-                    If key.GetValue("SqlAdminPassword").ToString.Length > 0 And UnlockPasswordTextBox.Text <> AdminPasswordTextBox.Text Then
+                    If key.GetValue("SqlAdminPassword", "").ToString.Length > 0 And UnlockPasswordTextBox.Text <> AdminPasswordTextBox.Text Then
                         'ska fråga om password för att låsa upp
                         With UnlockUltraGroupBox
                             .Visible = True
@@ -270,6 +272,7 @@ Public Class SqlServerUserControl
 
             key.SetValue("SqlServername", ServerNameComboBox.Text, Microsoft.Win32.RegistryValueKind.String)
             key.SetValue("SqlUserName", UserNameTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
+            key.SetValue("SqlPassword", PasswordTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
             key.SetValue("SqlIntegratedSecurity", IntegratedRadioButton.Checked, Microsoft.Win32.RegistryValueKind.DWord)
             key.SetValue("SqlDatabasePath", DatabasePathTextBox.Text, Microsoft.Win32.RegistryValueKind.String)
             key.SetValue("SqlReadOnly", AdminSQLCheckBox.Checked, Microsoft.Win32.RegistryValueKind.DWord)
@@ -313,6 +316,13 @@ Public Class SqlServerUserControl
     End Sub
 
     Private Sub UserNameTextBox_Leave(sender As Object, e As System.EventArgs) Handles UserNameTextBox.Leave, PasswordTextBox.Leave, DatabasePathTextBox.TextChanged, AuthenticateSQLRadioButton.CheckedChanged, IntegratedRadioButton.CheckedChanged
+        If Not myIsInitizing Then
+            SetRegistryValue("SqlServername", ServerNameComboBox.Text)
+            SetRegistryValue("SqlUserName", UserNameTextBox.Text)
+            SetRegistryValue("SqlPassword", PasswordTextBox.Text)
+            SetRegistryValue("SqlIntegratedSecurity", IntegratedRadioButton.Checked)
+            SetRegistryValue("DatabasePath", DatabasePathTextBox.Text)
+        End If
     End Sub
 
     Private Sub UnlockCancelButton_Click(sender As Object, e As EventArgs) Handles UnlockCancelButton.Click

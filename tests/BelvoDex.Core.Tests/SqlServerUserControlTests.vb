@@ -48,6 +48,14 @@ Public Class SqlServerUserControlTests
         Assert.Equal(myDefaultPath, Find(Of TextBox)(control, "DatabasePathTextBox").Text)
         Assert.True(Directory.Exists(myDefaultPath))
 
+        ' The administrator's server, not locked, comes first, and the SQLEXPRESS instance is chosen.
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\BelvoDex")
+            key.SetValue("SqlServername", "AdminServer")
+        End Using
+        servers = Find(Of ComboBox)(ShowControl(), "ServerNameComboBox")
+        Assert.Equal("AdminServer", servers.Items(0))
+        Assert.Equal(Environment.MachineName & "\SQLEXPRESS", servers.Text)
+
         Tools.SetRegistryValue("SqlServername", "UserServer")
         Tools.SetRegistryValue("SqlUserName", "anna")
         Tools.SetRegistryValue("SqlIntegratedSecurity", False)
@@ -55,6 +63,7 @@ Public Class SqlServerUserControlTests
         Assert.Equal("UserServer", Find(Of ComboBox)(control, "ServerNameComboBox").Text)
         Assert.Equal("anna", Find(Of TextBox)(control, "UserNameTextBox").Text)
         Assert.False(Find(Of RadioButton)(control, "IntegratedRadioButton").Checked)
+        Assert.True(Find(Of RadioButton)(control, "AuthenticateSQLRadioButton").Checked)
 
         Using key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\BelvoDex")
             key.SetValue("SqlServername", "AdminServer")
@@ -68,6 +77,23 @@ Public Class SqlServerUserControlTests
         Assert.Equal("admin", Find(Of TextBox)(control, "UserNameTextBox").Text)
         Assert.Equal(myDefaultPath & "-admin", Find(Of TextBox)(control, "DatabasePathTextBox").Text)
         Directory.Delete(myDefaultPath & "-admin")
+    End Sub
+
+    <Fact>
+    Public Sub WhatTheUserTypesIsSavedForTheNextControl()
+        Dim control As SqlServerUserControl = ShowControl()
+        Find(Of ComboBox)(control, "ServerNameComboBox").Text = "UserServer"
+        Find(Of TextBox)(control, "UserNameTextBox").Text = "anna"
+        Find(Of TextBox)(control, "PasswordTextBox").Text = "pw1"
+        Find(Of TextBox)(control, "DatabasePathTextBox").Text = myDefaultPath
+        Find(Of RadioButton)(control, "AuthenticateSQLRadioButton").Checked = True
+
+        control = ShowControl()
+        Assert.Equal("UserServer", Find(Of ComboBox)(control, "ServerNameComboBox").Text)
+        Assert.Equal("anna", Find(Of TextBox)(control, "UserNameTextBox").Text)
+        Assert.Equal("pw1", Find(Of TextBox)(control, "PasswordTextBox").Text)
+        Assert.True(Find(Of RadioButton)(control, "AuthenticateSQLRadioButton").Checked)
+        Assert.Equal(myDefaultPath, Tools.GetRegistryValue("DatabasePath"))
     End Sub
 
     <Fact>
@@ -122,9 +148,15 @@ Public Class SqlServerUserControlTests
         Dim control As SqlServerUserControl = ShowControl()
         Dim picture As PictureBox = Find(Of PictureBox)(control, "ConnectionPictureBox")
         Assert.StartsWith("För att ändra inställningar krävs", MessageBoxText(Sub() ClickOn(picture)))
+        ' The first time, with the key and no password in it yet, the panel opens to set the lock.
+        Registry.LocalMachine.CreateSubKey("Software\BelvoDex").Dispose()
+        ClickOn(picture)
+        Assert.True(Find(Of Control)(control, "AdminUltraGroupBox").Visible)
 
         Find(Of ComboBox)(control, "ServerNameComboBox").Text = "LockedServer"
+        Find(Of RadioButton)(control, "AuthenticateSQLRadioButton").Checked = True
         Find(Of TextBox)(control, "UserNameTextBox").Text = "kassa"
+        Find(Of TextBox)(control, "PasswordTextBox").Text = "kassapw"
         Find(Of TextBox)(control, "DatabasePathTextBox").Text = myDefaultPath
         Find(Of CheckBox)(control, "AdminSQLCheckBox").Checked = True
         Find(Of CheckBox)(control, "AdminPathCheckBox").Checked = True
@@ -141,6 +173,8 @@ Public Class SqlServerUserControlTests
         Assert.Equal("LockedServer", Find(Of ComboBox)(control, "ServerNameComboBox").Text)
         Assert.False(Find(Of ComboBox)(control, "ServerNameComboBox").Enabled)
         Assert.True(Find(Of TextBox)(control, "UserNameTextBox").ReadOnly)
+        Assert.Equal("kassapw", Find(Of TextBox)(control, "PasswordTextBox").Text)
+        Assert.True(Find(Of RadioButton)(control, "AuthenticateSQLRadioButton").Checked)
         Assert.True(Find(Of TextBox)(control, "DatabasePathTextBox").ReadOnly)
         Assert.False(Find(Of Button)(control, "DatabasePathButton").Enabled)
 
