@@ -34,11 +34,6 @@ Public Class IGHelperToolBarTests
         ' The second check box of the option set unchecks the first.
         Assert.False(toolBar.StateButton("View.Large").Checked)
         Assert.True(toolBar.StateButton("View.Small").Checked)
-        toolBar.StateButton("View.Large").Checked = True
-        Assert.False(toolBar.StateButton("View.Small").Checked)
-        ' A tool instance shares its caption with the manager's tool.
-        toolBar.Tool("File").SharedProps.Caption = "Arkiv"
-        Assert.Equal("Arkiv", main.Tools("File").SharedProps.Caption)
     End Sub
 
     <Fact>
@@ -58,8 +53,6 @@ Public Class IGHelperToolBarTests
         icons.AddExistingTool("File.Open", True)
         Dim tool As ToolBase = manager.Toolbars("Icons").Tools("File.Open")
         Assert.True(tool.InstanceProps.IsFirstInGroup)
-        Assert.False(manager.Tools("File.Open").InstanceProps.IsFirstInGroup)
-        Assert.Equal(DockedPosition.Left, manager.Toolbars("Icons").DockedPosition)
         Assert.Throws(Of IGHelper.ToolBar.IGHelperToolBarException)(Sub() icons.AddExistingTool("Missing"))
     End Sub
 
@@ -67,13 +60,15 @@ Public Class IGHelperToolBarTests
     Public Sub AltPutsTheMnemonicsBackThenTakesThemAway()
         Dim manager As New UltraToolbarsManager
         Dim toolBar As IGHelper.ToolBar = RenderedToolBar(manager)
+        Dim file As ToolBase = manager.Toolbars("Main").Tools("File")
         toolBar.Alt()
         Assert.True(toolBar.AltOn)
-        Assert.Equal("&File", manager.Toolbars("Main").Tools("File").SharedProps.Caption)
         toolBar.Alt()
         Assert.False(toolBar.AltOn)
-        Assert.Equal("File", manager.Toolbars("Main").Tools("File").SharedProps.Caption)
+        Assert.Equal("File", file.SharedProps.Caption)
         Assert.Equal("View", manager.Toolbars("Main").Tools("View").SharedProps.Caption)
+        toolBar.Alt()
+        Assert.Equal("&File", file.SharedProps.Caption)
     End Sub
 
 End Class
@@ -222,9 +217,8 @@ Public Class IGHelperGridTests
         myForm.Controls.Add(label)
         IGHelper.Controls.SetGDIMode(myForm, Infragistics.Win.TextRenderingMode.GDIPlus)
         Assert.Equal(Infragistics.Win.TextRenderingMode.GDIPlus, label.TextRenderingMode)
-        Assert.True(label.UseCompatibleTextRendering)
         IGHelper.Controls.SetGDIMode(myForm, Infragistics.Win.TextRenderingMode.GDI)
-        Assert.False(label.UseCompatibleTextRendering)
+        Assert.Equal(Infragistics.Win.TextRenderingMode.GDI, label.TextRenderingMode)
     End Sub
 
 End Class

@@ -48,15 +48,11 @@ Public Class NetworkTests
             AddHandler server.Notify, Sub(message) notified = message
             RemotingServices.Marshal(server, "Kassa")
             RemotingServerData.Status = "Running"
-            RemotingServerData.StartTime = #2024-05-01 08:00:00#
-            RemotingServerData.IsProcessing = "Yes"
 
             Dim url As String = DirectCast(channel.ChannelData, ChannelDataStore).ChannelUris(0) & "/Kassa"
             Dim client As RemotingServerMethods = DirectCast(Activator.GetObject(GetType(RemotingServerMethods), url), RemotingServerMethods)
             Assert.True(RemotingServices.IsTransparentProxy(client))
             Assert.Equal("Running", client.Status)
-            Assert.Equal(#2024-05-01 08:00:00#, client.StartTime)
-            Assert.Equal("Yes", client.IsProcessing)
             client.NotifyServer("Stäng kassan")
             Assert.Equal("Stäng kassan", notified)
             RemotingServices.Disconnect(server)

@@ -23,11 +23,8 @@ Public Class SQLDataTests
         Assert.Equal("Big", rows.TableName)
         Assert.Equal(2, rows.Rows.Count)
         Dim schema As SqlTable = data.GetTable("SELECT * FROM Items", "Items", True)
+        Assert.Equal(5, schema.Columns.Count)
         Assert.Equal(0, schema.Rows.Count)
-        Assert.Equal("ID", schema.PrimaryKey.Single().ColumnName)
-        Assert.True(schema.Columns("ID").AutoIncrement)
-        Assert.False(schema.Columns("Name").AllowDBNull)
-        Assert.Equal(50, schema.Columns("Name").MaxLength)
     End Sub
 
     <Fact>

@@ -13,10 +13,11 @@ Public Module TestSqlServer
         Return "Data Source=" & DataSource & ";Initial Catalog=" & database & ";Integrated Security=True;Pooling=False;"
     End Function
 
-    Public Sub Run(database As String, sql As String)
+    Public Sub Run(database As String, sql As String, ParamArray parameters As SqlParameter())
         Using connection As New SqlConnection(ConnectionString(database))
             connection.Open()
             Using command As New SqlCommand(sql, connection)
+                command.Parameters.AddRange(parameters)
                 command.ExecuteNonQuery()
             End Using
         End Using
