@@ -30,9 +30,9 @@ Public Class TranslateObject
             For Each dr As DataRow In dt.Rows
                 ' Each row is stored both ways: the Swedish term is the key for the English
                 ' item, and the English term is the key for the Swedish item. A key that is
-                ' already in the collection makes Add throw, and that ends the load.
-                MyCollection.Add(dr.Item("en-us"), dr.Item("sv").ToString)
-                MyCollection.Add(dr.Item("sv"), dr.Item("en-us").ToString)
+                ' already in the collection keeps its first item.
+                If Not MyCollection.Contains(dr.Item("sv").ToString) Then MyCollection.Add(dr.Item("en-us"), dr.Item("sv").ToString)
+                If Not MyCollection.Contains(dr.Item("en-us").ToString) Then MyCollection.Add(dr.Item("sv"), dr.Item("en-us").ToString)
             Next
             Return MyCollection
         Catch ex As Exception
@@ -88,9 +88,10 @@ Public Class XmlSettings
     Public Sub New(ByVal SettingsXmlFile As String)
         mySettingsXmlFile = SettingsXmlFile
         ' For example, "settings.xml" gives "settings.xsd".
-        mySettingsXsdFile = SettingsXmlFile.Replace("xml", "xsd")
+        mySettingsXsdFile = Path.ChangeExtension(SettingsXmlFile, "xsd")
 
-        If Not Directory.Exists(Path.GetDirectoryName(mySettingsXmlFile)) Then
+        ' A bare file name lies in the current folder, which exists.
+        If Path.GetDirectoryName(mySettingsXmlFile) <> "" AndAlso Not Directory.Exists(Path.GetDirectoryName(mySettingsXmlFile)) Then
             Directory.CreateDirectory(Path.GetDirectoryName(mySettingsXmlFile))
         End If
 
@@ -176,12 +177,13 @@ Public Class XmlSettings
                 Return New Point(CInt(value.Split(CChar(","))(0)), CInt(value.Split(CChar(","))(1)))
             End If
 
-            If IsDate(value) Then Return CDate(value)
+            ' A number such as 1.5 could also be read as a date, and stays a number.
+            If IsDate(value) AndAlso Not IsNumeric(value) Then Return CDate(value)
 
             If IsNumeric(value) Then
-                ' A comma is read as a decimal separator and gives a Single. A failed CSng or
-                ' CInt falls back to Double.
-                If value.IndexOf(",") > -1 Then
+                ' The culture's decimal separator gives a Single. A failed CSng or CInt falls
+                ' back to Double.
+                If value.IndexOf(Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator) > -1 Then
                     Try
                         Return CSng(value)
                     Catch ex As Exception
@@ -196,8 +198,8 @@ Public Class XmlSettings
                 End If
             End If
 
-            ' Text containing "true" or "false" in any other form makes CBool throw.
-            If value.IndexOf("false") > -1 Or value.IndexOf("true") > -1 Then Return CBool(value)
+            ' Only the whole word true or false, in any case, is a Boolean.
+            If value.ToLower = "false" Or value.ToLower = "true" Then Return CBool(value)
 
             Return value.ToString
 

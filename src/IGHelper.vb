@@ -225,6 +225,7 @@ Public Class IGHelper
                 Application.DoEvents()
             Catch ex As Exception
                 If Debugger.IsAttached Then Debugger.Break()
+                Throw New IGHelperToolBarException("An error occured while trying to render toolbar """ & MenuKey & """!", ex)
             End Try
         End Sub
 
@@ -232,10 +233,9 @@ Public Class IGHelper
             Dim i As Integer
             HasChilds = False
             For i = 1 To MenuKeys.Length - 1
-                ' Ignores case and matches the key plus a dot anywhere in another key, not only at
-                ' its start. "File" counts as a parent when "File.Open" is registered, and also
-                ' when "Recent.File.X" is.
-                If MenuKeys(i).ToLower.IndexOf(key.ToLower & ".") > -1 Then
+                ' Ignores case and matches the key plus a dot at the start of another key. "File"
+                ' counts as a parent when "File.Open" is registered, but not when "Recent.File.X" is.
+                If MenuKeys(i).ToLower.StartsWith(key.ToLower & ".") Then
                     Return True
                 End If
             Next
@@ -349,15 +349,15 @@ Public Class IGHelper
 
                             Select Case col.DataType.ToString
                                 Case "System.String"
-                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & col.Caption & " LIKE '%" & likeFilter & "%'" & vbCr
+                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "[" & col.Caption & "] LIKE '%" & likeFilter & "%'" & vbCr
                                 ' Numeric columns join only when the whole filter text is numeric.
                                 ' Date columns are compared in their string form.
                                 Case "System.Int32", "System.Int64", "System.Decimal"
                                     If IsNumeric(filter) Then
-                                        filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT(" & col.Caption & ", 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
+                                        filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT([" & col.Caption & "], 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
                                     End If
                                 Case "System.DateTime"
-                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT(" & col.Caption & ", 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
+                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT([" & col.Caption & "], 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
                             End Select
                         End If
                     Next
@@ -389,13 +389,13 @@ Public Class IGHelper
 
                             Select Case col.DataType.ToString
                                 Case "System.String"
-                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & col.Caption & " LIKE '%" & likeFilter & "%'" & vbCr
+                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "[" & col.Caption & "] LIKE '%" & likeFilter & "%'" & vbCr
                                 Case "System.Int32", "System.Int64", "System.Decimal"
                                     If IsNumeric(filter) Then
-                                        filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT(" & col.Caption & ", 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
+                                        filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT([" & col.Caption & "], 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
                                     End If
                                 Case "System.DateTime"
-                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT(" & col.Caption & ", 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
+                                    filterStr += IIf(Len(filterStr) = 0, "", " OR ") & "CONVERT([" & col.Caption & "], 'System.String')" & " LIKE '%" & likeFilter & "%'" & vbCr
                             End Select
                         End If
                     Next
@@ -452,7 +452,8 @@ Public Class IGHelper
         End Sub
 
         Public Shared Sub ClearSelected(ByRef grid As UltraGrid)
-            For Each row As UltraGridRow In grid.Selected.Rows
+            ' A deselected row leaves grid.Selected.Rows, so the loop walks a copy of it.
+            For Each row As UltraGridRow In grid.Selected.Rows.Cast(Of UltraGridRow).ToArray()
                 row.Selected = False
             Next
         End Sub
@@ -483,8 +484,8 @@ Public Class IGHelper
         Public Shared Sub ShowColums(ByRef band As UltraGridBand, columns As String)
             Try
                 ' The leading comma makes element 0 empty, so the first named column gets position
-                ' 0: "A,B" gives A 0 and B 1. An unknown name stops the method before any column
-                ' is unhidden.
+                ' 0: "A,B" gives A 0 and B 1. An unknown name throws before any column is
+                ' unhidden.
                 columns = "," & columns & ","
                 Dim arrc As String() = columns.Split(","c)
                 For i = 0 To arrc.Length - 1
@@ -508,7 +509,8 @@ Public Class IGHelper
 
                 End With
             Catch ex As Exception
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
+                Throw New IGHelperGridException("An error occured while trying to show the columns """ & columns & """!", ex)
             End Try
 
         End Sub
@@ -570,7 +572,7 @@ Public Class IGHelper
         Public Shared Function SumGridColumn(grid As Infragistics.Win.UltraWinGrid.UltraGrid, ColumnName As String) As Decimal
             Try
                 ' Null cells are skipped, and other values are converted to Decimal through late
-                ' binding. On any failure the function returns 0, the same as an empty column.
+                ' binding. A failure throws, so it is not taken for an empty column.
                 Dim totalSum As Decimal = 0
                 Dim row As UltraGridRow
                 For Each row In grid.Rows
@@ -580,7 +582,8 @@ Public Class IGHelper
                 Next
                 Return totalSum
             Catch ex As Exception
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
+                Throw New IGHelperGridException("An error occured while trying to sum the column """ & ColumnName & """!", ex)
             End Try
         End Function
 

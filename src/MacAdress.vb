@@ -3,9 +3,9 @@ Imports System.Management
 Public Class MacAdress
 
     ''' <summary>
-    ''' Returns the ApplicationData folder path plus "\" plus the MAC address, not the bare address.
-    ''' The loop stops at the first adapter that matches PreviousAddress or is IP-enabled, so a
-    ''' match listed later is never chosen. If neither is found, only the folder path is returned.
+    ''' Returns the ApplicationData folder path plus "\" plus the MAC address, not the bare address:
+    ''' the adapter that matches PreviousAddress wherever it is listed, else the first IP-enabled
+    ''' one. If neither is found, only the folder path is returned.
     ''' </summary>
     Function GetMacAddress(Optional ByVal PreviousAddress As String = "") As String
         Try
@@ -17,21 +17,21 @@ Public Class MacAdress
             For Each mo As ManagementObject In moc
                 If (PreviousAddress.Length > 0 And mo("MacAddress") = PreviousAddress) Then
 
-                    Server += mo("MacAddress").ToString()
+                    Str = mo("MacAddress").ToString()
                     Exit For
                 Else
-                    If mo("IPEnabled") = True Then
+                    If mo("IPEnabled") = True And Str.Length = 0 Then
 
-                        Server += mo("MacAddress").ToString()
+                        Str = mo("MacAddress").ToString()
 
-                        Exit For
+                        If PreviousAddress.Length = 0 Then Exit For
 
                     End If
 
                 End If
             Next
 
-            Return Server
+            Return Server & Str
         Catch ex As Exception
             Throw New Exception("Can´t return MAC address", ex)
         End Try

@@ -85,12 +85,12 @@ Public Class SqlDatabase
 
             Dim DataFile As String = path & "\" & databaseName & ".mdf"
             ' Each .mdf file already on disk bumps the instance counter, and the candidate is
-            ' built from the remembered name. Example: with path C:\Data and name Acme, an
+            ' built from the cleaned name. Example: with path C:\Data and name Acme, an
             ' existing C:\Data\Acme.mdf gives C:\Data\Acme(1).mdf and the database name
             ' Acme(1).
             While IO.File.Exists(DataFile)
                 myDatabaseNameCounter += 1
-                DataFile = path & "\" & myDatabaseName & "(" & myDatabaseNameCounter.ToString & ").mdf"
+                DataFile = path & "\" & databaseName & "(" & myDatabaseNameCounter.ToString & ").mdf"
             End While
 
             'Getting Database Name From Datafile
@@ -115,11 +115,10 @@ Public Class SqlDatabase
 
             SqlFileInfo = New FileInfo(My.Application.Info.DirectoryPath & "\Data\CreateDB.sql")
             DataPath = path
-            Script = SqlFileInfo.OpenText.ReadToEnd
+            Script = IO.File.ReadAllText(SqlFileInfo.FullName)
             ' GO is a batch separator of the client tools that SqlCommand does not accept, so
-            ' it is blanked and the whole script is sent as one batch. The replacement is
-            ' case-sensitive and matches GO anywhere in the text.
-            Script = Script.Replace("{CompanyName}", databaseName).Replace("{SQLDataPath}", DataPath & "\").Replace("GO", " ")
+            ' each line that holds only GO is blanked and the whole script is sent as one batch.
+            Script = RegularExpressions.Regex.Replace(Script.Replace("{CompanyName}", databaseName).Replace("{SQLDataPath}", DataPath & "\"), "^[ \t]*GO[ \t]*\r?$", " ", RegularExpressions.RegexOptions.Multiline Or RegularExpressions.RegexOptions.IgnoreCase)
             comm = New System.Data.SqlClient.SqlCommand(Script, sqlConnection1)
             comm.ExecuteNonQuery()
 
@@ -129,7 +128,7 @@ Public Class SqlDatabase
             files = Directory.GetFiles(My.Application.Info.DirectoryPath & "\Data\Tables", "*.sql")
             For Each file In files
                 SqlFileInfo = New FileInfo(file)
-                Script = SqlFileInfo.OpenText.ReadToEnd.Replace("{CompanyName}", databaseName).Replace("GO", " ")
+                Script = RegularExpressions.Regex.Replace(IO.File.ReadAllText(SqlFileInfo.FullName).Replace("{CompanyName}", databaseName), "^[ \t]*GO[ \t]*\r?$", " ", RegularExpressions.RegexOptions.Multiline Or RegularExpressions.RegexOptions.IgnoreCase)
                 comm = New System.Data.SqlClient.SqlCommand(Script, sqlConnection1)
                 comm.ExecuteNonQuery()
             Next
@@ -229,9 +228,9 @@ Public Class SqlDatabase
                 .Open()
             End With
 
-            ' {CompanyName} is replaced with the Initial Catalog value and GO with blank
-            ' lines, so the script runs as one batch.
-            ScriptDone = sqlScript.Replace("{CompanyName}", GetDataFromConnectionString(connectionString, "Initial Catalog")).Replace("GO", " " & vbCrLf & vbCrLf)
+            ' {CompanyName} is replaced with the Initial Catalog value and each line of GO with
+            ' blank lines, so the script runs as one batch.
+            ScriptDone = RegularExpressions.Regex.Replace(sqlScript.Replace("{CompanyName}", GetDataFromConnectionString(connectionString, "Initial Catalog")), "^[ \t]*GO[ \t]*\r?$", " " & vbCrLf & vbCrLf, RegularExpressions.RegexOptions.Multiline Or RegularExpressions.RegexOptions.IgnoreCase)
             comm = New System.Data.SqlClient.SqlCommand(ScriptDone, sqlConnection1)  'Kör SQL-komandot
 
             comm.ExecuteNonQuery()
@@ -316,10 +315,10 @@ Public Class SqlDatabase
             End Try
 
             Try
-                sql = "USE [" & databaseName.Replace("]", "]]") & "] " & vbCrLf & "EXEC sp_changeobjectowner @objname, @newowner "
+                sql = "USE [" & databaseName.Replace("]", "]]") & "] " & vbCrLf & "EXEC sp_addrolemember @rolename, @membername "
                 comm = New System.Data.SqlClient.SqlCommand(sql, sqlConnection1)
-                comm.Parameters.AddWithValue("@objname", databaseName)
-                comm.Parameters.AddWithValue("@newowner", userID)
+                comm.Parameters.AddWithValue("@rolename", "db_owner")
+                comm.Parameters.AddWithValue("@membername", userID)
                 comm.ExecuteNonQuery()
             Catch ex As Exception
             End Try
@@ -415,7 +414,9 @@ Public Class SqlDatabase
         Try
             ' Only the random name from GetTempFileName is kept. SQL Server writes the backup
             ' into the zip's folder, so that path must be reachable from the server.
-            Dim BackupFilename As String = String.Format("{0}\{1}", Path.GetDirectoryName(zipFile), Path.GetFileName(My.Computer.FileSystem.GetTempFileName))
+            Dim TempFilename As String = My.Computer.FileSystem.GetTempFileName
+            Dim BackupFilename As String = String.Format("{0}\{1}", Path.GetDirectoryName(zipFile), Path.GetFileName(TempFilename))
+            File.Delete(TempFilename)
             If File.Exists(BackupFilename) Then File.Delete(BackupFilename)
             Dim conn As New SQLData(connectionString)
             Dim DatabaseName As String = GetDataFromConnectionString(connectionString, "Initial Catalog")
@@ -481,12 +482,14 @@ Public Class SqlDatabase
             SettingsFilename = ""
             Globals.Logg("RestoreZipFile.CheckPreviousFiles")
             ZipFileTempFile = path & "\" & IO.Path.GetFileName(zipFile)
-            If File.Exists(ZipFileTempFile) Then File.Delete(ZipFileTempFile)
+            ' An archive that already lies in the data path is used where it is, and kept.
+            Dim CopyZipFile As Boolean = Not IO.Path.GetFullPath(ZipFileTempFile).Equals(IO.Path.GetFullPath(zipFile), StringComparison.OrdinalIgnoreCase)
+            If CopyZipFile And File.Exists(ZipFileTempFile) Then File.Delete(ZipFileTempFile)
             If File.Exists(SettingsFilename) Then File.Delete(SettingsFilename)
 
             ' The archive is copied into the data path and extracted there, so the .bak file
             ' sits in the folder RESTORE reads it from.
-            IO.File.Copy(zipFile, ZipFileTempFile)
+            If CopyZipFile Then IO.File.Copy(zipFile, ZipFileTempFile)
             BackupFilename = ZipFileTempFile.Replace(".zip", ".bak")
             SettingsFilename = path & "\Settings.ini"
 
@@ -512,7 +515,7 @@ Public Class SqlDatabase
             Globals.Logg("RestoreZipFile.DeleteTempFiles")
             File.Delete(BackupFilename)
             File.Delete(SettingsFilename)
-            File.Delete(ZipFileTempFile)
+            If CopyZipFile Then File.Delete(ZipFileTempFile)
             Return ConString
         Catch ex As Exception
             Throw ex
@@ -557,7 +560,7 @@ Public Class SqlDatabase
                 If sqlConnection1.State = ConnectionState.Open Then sqlConnection1.Close()
                 ' RESTORE must run from master, so the Initial Catalog value is swapped for
                 ' Master by text replacement on the connection string.
-                sqlConnection1.ConnectionString = sqlConnection1.ConnectionString.Replace(GetDataFromConnectionString(connectionString, "Initial Catalog"), "Master")
+                sqlConnection1.ConnectionString = sqlConnection1.ConnectionString.Replace("Initial Catalog=" & GetDataFromConnectionString(connectionString, "Initial Catalog"), "Initial Catalog=Master")
                 .Open()
                 Globals.Logg(String.Format("Restore.Open - ConnectionString: {0}", sqlConnection1.ConnectionString))
             End With
@@ -649,7 +652,7 @@ Public Class SqlDatabase
                     If result Then
                         settingsTable.Rows(0).Item("DatabaseVersion") = FileVersion
                         settingsTable.Save(False)
-                        Tools.WriteEventLog(String.Format("Uppdaterat databas {0} till version {1}", connectionString, FileVersion), EventLogEntryType.Information, 0, 0, "Kassa")
+                        Tools.WriteEventLog(String.Format("Uppdaterat databas {0} till version {1}", GetDataFromConnectionString(connectionString, "Initial Catalog"), FileVersion), EventLogEntryType.Information, 0, 0, "Kassa")
                     Else
                         Exit For
                     End If
@@ -670,7 +673,7 @@ Public Class SqlDatabase
                     End If
                 End If
             Catch exIO As IOException
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
             End Try
 
             Return result
@@ -767,10 +770,10 @@ Public Class SqlDatabase
             If File.Exists(NewCompanyName) Then
                 'Compare ConnectionString if the same Database and return the same File
                 ConnectionString = GetConnectionStringFromClientFile(NewCompanyName)
-                ' An existing file is reused unless both Data Source and Initial Catalog
-                ' differ from conString. In that case the next copy number is tried, e.g.
+                ' An existing file is reused only when both Data Source and Initial Catalog
+                ' match conString. Otherwise the next copy number is tried, e.g.
                 ' Acme.belvodex becomes Acme(1).belvodex. Only the file name is returned.
-                If GetDataFromConnectionString(ConnectionString, "Data Source") <> GetDataFromConnectionString(conString, "Data Source") And GetDataFromConnectionString(ConnectionString, "Initial Catalog") <> GetDataFromConnectionString(conString, "Initial Catalog") Then
+                If GetDataFromConnectionString(ConnectionString, "Data Source") <> GetDataFromConnectionString(conString, "Data Source") Or GetDataFromConnectionString(ConnectionString, "Initial Catalog") <> GetDataFromConnectionString(conString, "Initial Catalog") Then
                     Return IO.Path.GetFileName(GetCompanyFilename(path, name, conString, copyNumber + 1))
                 Else
                     Return IO.Path.GetFileName(NewCompanyName)

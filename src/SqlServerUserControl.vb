@@ -96,7 +96,7 @@ Public Class SqlServerUserControl
                             End If
                         Next
 
-                        If Not ServerFound Then ServerNameComboBox.Text = DefaultServernamne
+                        If ServerFound Then ServerNameComboBox.SelectedIndex = ServerNameComboBox.FindStringExact(DefaultServernamne) Else ServerNameComboBox.Text = DefaultServernamne
                     End If
 
 

@@ -67,6 +67,7 @@ Public Class SqlServers
 			Dim regKey As RegistryKey = Tools.OpenRegistrySubKey(RegistryHive.LocalMachine, "SOFTWARE\Microsoft\Microsoft SQL Server\MSSQL10." & IIf(serverName.Length = 0, "MSSQLSERVER", serverName) & "\Setup", True)
 			If regKey IsNot Nothing Then
 				datapath = CStr(regKey.GetValue("SQLDataRoot"))
+				regKey.Close()
 			Else
 				Return ""
 			End If

@@ -167,10 +167,10 @@ Public Class SqlTable
 
 				Transaction.Commit()
 			Catch ex As Exception
-				Transaction.Rollback()
+				If Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing Then Transaction.Rollback()
 				Throw New DataExceptionSQL("An error occured while saving table!", Nothing, ex)
 			Finally
-				Connection.Close()
+				If Connection IsNot Nothing Then Connection.Close()
 			End Try
 		Else
 			Throw New DataExceptionSQL("You can not save a table '" + TableName + "' when schema only contains one column!", Nothing, Nothing)
@@ -194,7 +194,8 @@ Public Class SqlTable
 	Public Sub DeleteAllRows()
 		Dim row As DataRow
 		Try
-			For Each row In Rows
+			' Select gives the rows as an array, since deleting an added row removes it from Rows.
+			For Each row In Me.Select()
 				row.Delete()
 			Next
 		Catch ex As Exception

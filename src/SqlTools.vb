@@ -152,7 +152,7 @@ Public Class SqlTools
                 If vColumn.DataType.FullName = "System.Decimal" Then
                     Try
 
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Decimal)(vColumn.ColumnName) = Decimal.Parse(searchString) Select dt
+                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Decimal?)(vColumn.ColumnName).Equals(Decimal.Parse(searchString)) Select dt
 
                         If query.ToList.Count <> 0 Then
 
@@ -171,7 +171,7 @@ Public Class SqlTools
 
                 If vColumn.DataType.FullName = "System.Double" Then
                     Try
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Double)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
+                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Double?)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
                         If query.ToList.Count <> 0 Then
 
                             If a = 0 Then
@@ -210,7 +210,7 @@ Public Class SqlTools
 
                 If vColumn.DataType.FullName = "System.DateTime" Then
                     Try
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of DateTime)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
+                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of DateTime?)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
                         If query.ToList.Count <> 0 Then
 
                             If a = 0 Then

@@ -20,10 +20,10 @@ Public Class SystemInfo
             ' http://msdn2.microsoft.com/en-us/library/aa394373.aspx
             mc = New ManagementClass("Win32_Processor")
             For Each cpu As ManagementObject In mc.GetInstances()
-                sb.AppendLine(cpu.Properties("DeviceID").Value.ToString & ": " & _
-                              cpu.Properties("Description").Value.ToString & _
-                              ", cores: " & cpu.Properties("NumberOfCores").Value.ToString & _
-                              ", logical processors: " & cpu.Properties("NumberOfLogicalProcessors").Value.ToString & _
+                sb.AppendLine(cpu.Properties("DeviceID").Value & ": " & _
+                              cpu.Properties("Description").Value & _
+                              ", cores: " & cpu.Properties("NumberOfCores").Value & _
+                              ", logical processors: " & cpu.Properties("NumberOfLogicalProcessors").Value & _
                               ", max clock: " & (cpu.Properties("MaxClockSpeed").Value / 1000).ToString & "GHz, " & _
                               "current: " & (cpu.Properties("CurrentClockSpeed").Value / 1000).ToString & "Ghz{0}")
             Next
@@ -39,9 +39,9 @@ Public Class SystemInfo
             mc = New ManagementClass("Win32_LogicalDisk")
             For Each drive As ManagementObject In mc.GetInstances()
                 sb.AppendLine("HDD " & _
-                              drive.Properties("DeviceID").Value.ToString & " " & _
-                              drive.Properties("Caption").Value.ToString & " " & _
-                              drive.Properties("FileSystem").Value.ToString & _
+                              drive.Properties("DeviceID").Value & " " & _
+                              drive.Properties("Caption").Value & " " & _
+                              drive.Properties("FileSystem").Value & _
                               ", Free: " & (drive.Properties("FreeSpace").Value / (1024 * 1024)).ToString & "Mb{0}")
             Next
 

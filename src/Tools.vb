@@ -91,6 +91,7 @@ Public Class Tools
     Public Shared Function GetRegistryValue(ByVal valueName As String, Optional ByVal defaultValue As Object = Nothing, Optional ByVal subKeyName As String = "") As Object
         Try
             Dim key As RegistryKey = OpenRegistrySubKey(RegistryHive.CurrentUser, "Software\BelvoDex" + CStr(IIf(subKeyName.Length > 0, "\" & subKeyName, "")))
+            If key Is Nothing Then Return defaultValue
             Dim objValue As Object = key.GetValue(valueName)
             If objValue Is Nothing Then objValue = defaultValue
             Return objValue
@@ -434,7 +435,13 @@ Public Class Tools
             memoryStream.Position = 0
 
             Dim deCompressedArray As Byte() = New Byte(dataLength - 1) {}
-            gzipStream.Read(deCompressedArray, 0, dataLength)
+            ' One Read may give fewer bytes than asked for, so reading goes on until the array is full.
+            Dim offset As Integer = 0
+            Do While offset < dataLength
+                Dim count As Integer = gzipStream.Read(deCompressedArray, offset, dataLength - offset)
+                If count = 0 Then Exit Do
+                offset += count
+            Loop
             gzipStream.Dispose()
             memoryStream.Dispose()
 
@@ -529,13 +536,14 @@ Public Class Tools
             Dim mo As ManagementObject
             For Each mo In moc
                 If PreviousAddress.Length > 0 And mo("MacAddress") = PreviousAddress Then
-                    macAddress = macAddress & mo("MacAddress").ToString
+                    macAddress = mo("MacAddress").ToString
                     Exit For
                 End If
 
-                If mo("IPEnabled") = True Then
-                    macAddress = macAddress & mo("MacAddress").ToString
-                    Exit For
+                ' The first IP-enabled adapter, unless the previous address is found later in the list.
+                If mo("IPEnabled") = True And macAddress.Length = 0 Then
+                    macAddress = mo("MacAddress").ToString
+                    If PreviousAddress.Length = 0 Then Exit For
                 End If
             Next
 

@@ -11,7 +11,7 @@ Namespace Infragistics.Win.UltraWinGrid
         Private myDataSource As Object
         Private ReadOnly myRows As New Dictionary(Of Object, UltraGridRow)
         Public ReadOnly Property DisplayLayout As New UltraGridLayout(Me)
-        Public ReadOnly Property Selected As New SelectedRows(Me)
+        Public ReadOnly Property Selected As New SelectedRows
         Public ReadOnly Property ActiveRowScrollRegion As New RowScrollRegion
         Public ReadOnly Property ActiveColScrollRegion As New ColScrollRegion
         Friend ActiveRow As UltraGridRow
@@ -112,18 +112,9 @@ Namespace Infragistics.Win.UltraWinGrid
         End Property
     End Class
 
+    ' The selected rows, in the order they were selected: a row leaves the list when it is deselected.
     Public Class SelectedRows
-        Private ReadOnly myGrid As UltraGrid
-
-        Friend Sub New(grid As UltraGrid)
-            myGrid = grid
-        End Sub
-
-        Public ReadOnly Property Rows As List(Of UltraGridRow)
-            Get
-                Return myGrid.Rows.Where(Function(r) r.Selected).ToList()
-            End Get
-        End Property
+        Public ReadOnly Property Rows As New List(Of UltraGridRow)
     End Class
 
     Public Class UltraGridBand
@@ -211,6 +202,8 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return mySelected
             End Get
             Set(value As Boolean)
+                If value And Not mySelected Then myGrid.Selected.Rows.Add(Me)
+                If mySelected And Not value Then myGrid.Selected.Rows.Remove(Me)
                 mySelected = value
                 myGrid.Invalidate()
             End Set

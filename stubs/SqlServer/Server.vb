@@ -94,14 +94,15 @@ Public Class Server
         Return CStr(login(1))
     End Function
 
-    ''' <summary>Whether the login may open the database. A Windows login is an administrator of the
-    ''' server; a SQL login opens master, the databases it created or restored, and those where it is a user.</summary>
-    Public Function MayOpen(login As String, windows As Boolean, database As String) As Boolean
+    ''' <summary>Whether the login may open the database, or with a role, whether it holds that role there. A
+    ''' Windows login is an administrator of the server; a SQL login opens master, the databases it created
+    ''' or restored, and those where it is a user.</summary>
+    Public Function MayOpen(login As String, windows As Boolean, database As String, Optional role As String = Nothing) As Boolean
         Dim row As Object() = DatabaseRow(database)
         If row Is Nothing Then Return False
         If windows OrElse CStr(row(0)) = "master" OrElse login.Equals(Convert.ToString(row(5)), StringComparison.OrdinalIgnoreCase) Then Return True
         Using connection As SqliteConnection = Open(database)
-            Return Query(connection, Nothing, "SELECT 1 FROM sysusers WHERE Name = $0", login).Count > 0
+            Return Query(connection, Nothing, "SELECT 1 FROM sysusers WHERE Name = $0 AND ($1 IS NULL OR Role = $1)", login, If(CObj(role), DBNull.Value)).Count > 0
         End Using
     End Function
 
@@ -259,6 +260,8 @@ Public Class Server
 #Region "SQLite"
 
     Private Sub RunOnSqlite(session As Session, statement As String, parameters As Dictionary(Of String, Object), reply As TokenWriter, done As Byte, first As String)
+        ' A user who is not in the db_owner role has no rights on the tables.
+        If Not MayOpen(session.Login, session.WindowsLogin, session.Database, "db_owner") Then Throw New SqlError(229, "The " & first & " permission was denied on the database '" & session.Database & "'.")
         If session.FmtOnly AndAlso first <> "SELECT" Then
             reply.WriteDone(done, TokenWriter.DoneMore, 0, 0)
             Return
@@ -427,7 +430,7 @@ Public Class Server
         Next
         Using connection As New SqliteConnection(DataSource(paths(0)))
             connection.Open()
-            Query(connection, Nothing, "CREATE TABLE sysusers (Name TEXT PRIMARY KEY COLLATE NOCASE)")
+            Query(connection, Nothing, "CREATE TABLE sysusers (Name TEXT PRIMARY KEY COLLATE NOCASE, Role TEXT)")
         End Using
         File.WriteAllBytes(paths(1), New Byte() {})
         Catalog("INSERT INTO Databases VALUES ($0, $1, $2, $3, $4, $5)", database, paths(0), paths(1), names(0), names(1), owner)
@@ -525,10 +528,12 @@ Public Class Server
             Case "sp_adduser"
                 ' The login becomes a user of the current database.
                 Using connection As SqliteConnection = Open(session.Database)
-                    Query(connection, Nothing, "INSERT INTO sysusers VALUES ($0)", args(0))
+                    Query(connection, Nothing, "INSERT INTO sysusers (Name) VALUES ($0)", args(0))
                 End Using
-            Case "sp_changeobjectowner"
-                If Not Tables(session).Contains(CStr(args(0)), StringComparer.OrdinalIgnoreCase) Then Throw New SqlError(15001, "Object '" & CStr(args(0)) & "' does not exist or is not a valid object for this operation.")
+            Case "sp_addrolemember"
+                Using connection As SqliteConnection = Open(session.Database)
+                    Query(connection, Nothing, "UPDATE sysusers SET Role = $0 WHERE Name = $1", args(0), args(1))
+                End Using
             Case "sp_msforeachtable"
                 For Each table As String In Tables(session)
                     ExecuteStatement(session, CStr(args(0)).Replace("?", "[" & table & "]"), parameters, reply, done)

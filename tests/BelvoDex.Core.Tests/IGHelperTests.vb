@@ -34,6 +34,11 @@ Public Class IGHelperToolBarTests
         ' The second check box of the option set unchecks the first.
         Assert.False(toolBar.StateButton("View.Large").Checked)
         Assert.True(toolBar.StateButton("View.Small").Checked)
+
+        ' An entry whose parent popup is missing fails the render.
+        Dim broken As New IGHelper.ToolBar(manager, "Broken", "Broken", 1, 0, IGHelper.ToolBar.ToolBarType.MenuBar)
+        broken.Add("Edit.Copy", "Copy")
+        Assert.Throws(Of IGHelper.ToolBar.IGHelperToolBarException)(Sub() broken.Render())
     End Sub
 
     <Fact>
@@ -128,6 +133,10 @@ Public Class IGHelperGridTests
         Assert.DoesNotContain("Qty", myTable.DefaultView.RowFilter)
         IGHelper.Grid.Filter(myGrid, "")
         Assert.Equal(4, myGrid.Rows.Count)
+        ' A shown column whose name has a space takes part too.
+        myTable.Columns("Note").ColumnName = "Shop note"
+        IGHelper.Grid.Filter(myGrid, "pear")
+        Assert.Equal({"Red apple", "Green pear", "O'Neil pear"}, Names())
     End Sub
 
     <Fact>
@@ -136,6 +145,7 @@ Public Class IGHelperGridTests
         data.Tables.Add(myTable)
         myGrid.DataSource = data
         myGrid.DisplayLayout.Bands(0).Columns("Note").Hidden = True
+        myGrid.Rows(0).Selected = True
         myGrid.Rows(3).Selected = True
         IGHelper.Grid.Filter(myGrid, "pear")
         Assert.Equal({"Green pear", "O'Neil pear"}, Names())
@@ -180,6 +190,7 @@ Public Class IGHelperGridTests
         Assert.Equal(0, band.Columns("Price").Header.VisiblePosition)
         Assert.Equal(1, band.Columns("Name").Header.VisiblePosition)
         Assert.Equal(Infragistics.Win.HAlign.Right, band.Columns("Price").CellAppearance.TextHAlign)
+        Assert.Throws(Of IGHelper.Grid.IGHelperGridException)(Sub() IGHelper.Grid.ShowColums(band, "Missing"))
         IGHelper.Grid.HideColums(band, "Price")
         IGHelper.Grid.ShowColums(band)
         Assert.False(band.Columns("Note").Hidden)
@@ -209,6 +220,7 @@ Public Class IGHelperGridTests
     <Fact>
     Public Sub SumGridColumnSkipsNullCells()
         Assert.Equal(21.75D, IGHelper.Grid.SumGridColumn(myGrid, "Price"))
+        Assert.Throws(Of IGHelper.Grid.IGHelperGridException)(Function() IGHelper.Grid.SumGridColumn(myGrid, "Name"))
     End Sub
 
     <Fact>

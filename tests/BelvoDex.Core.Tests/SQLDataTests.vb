@@ -66,10 +66,13 @@ Public Class TranslateObjectTests
         TestSqlServer.Run(name, "CREATE TABLE DatabaseTranslationTable (Type nvarchar(20) NOT NULL, sv nvarchar(100) NOT NULL, [en-us] nvarchar(100) NOT NULL, PRIMARY KEY (Type, sv))
 INSERT INTO DatabaseTranslationTable VALUES (N'field', N'Namn', N'Name')
 INSERT INTO DatabaseTranslationTable VALUES (N'field', N'Antal', N'Quantity')
+INSERT INTO DatabaseTranslationTable VALUES (N'field', N'Status', N'Status')
 INSERT INTO DatabaseTranslationTable VALUES (N'table', N'Artiklar', N'Items')")
 
         Dim fields As Microsoft.VisualBasic.Collection = TranslateObject.GetTranslationCollection(database, TranslateObject.TranslationType.Field)
-        Assert.Equal(4, fields.Count)
+        ' A word that is the same in both languages is kept once.
+        Assert.Equal(5, fields.Count)
+        Assert.Equal("Status", fields("Status"))
         Assert.Equal("Name", fields("Namn"))
         Assert.Equal("Antal", fields("Quantity"))
 

@@ -42,9 +42,13 @@ Public Class SqlDatabaseTests
 
     <Fact>
     Public Sub CreateCleansTheNameAndRequiresNames()
-        Dim name As String = New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "Åkers Bygg & Co. " & myName)
+        Dim database As New SqlDatabase
+        Dim name As String = database.Create(TestSqlServer.DataSource, myDataPath, "Åkers Bygg & Co. " & myName)
         Assert.Equal("AkersByggCo" & myName, name)
         Assert.Equal(name & "(1)", New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "Åkers Bygg & Co. " & myName))
+        ' A second Create on an instance, with another name whose file exists, numbers that name.
+        Call New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, "Bod " & myName)
+        Assert.Equal("Bod" & myName & "(1)", database.Create(TestSqlServer.DataSource, myDataPath, "Bod " & myName))
         ' A database of that name elsewhere: the server says it exists, and Create takes the next name.
         TestSqlServer.Run("master", "CREATE DATABASE [" & myName & "]")
         Assert.Equal(myName & "(1)", New SqlDatabase().Create(TestSqlServer.DataSource, myDataPath, myName))
@@ -63,6 +67,9 @@ Public Class SqlDatabaseTests
         Assert.Equal(2, CInt(settings.Rows(0)("DatabaseVersion")))
         Assert.Equal(1910, CInt(settings.Rows(0)("CashAccountNumber")))
         Assert.Equal("Välkommen", settings.Rows(0)("CashWelcomeMessage"))
+        ' The event log names the database, not its connection string.
+        Dim events As String = String.Concat(Directory.GetFiles(Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length), "*", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)))
+        Assert.Contains("Uppdaterat databas " & myName & " till version 2", events)
 
         WriteUpdate(3, "SELECT * FROM Missing")
         WriteUpdate(4, "CREATE TABLE Four (ID int NOT NULL PRIMARY KEY)")
@@ -98,10 +105,13 @@ Public Class SqlDatabaseTests
         database.Create(TestSqlServer.DataSource, myDataPath, myName)
         Dim user As String = "u" & myName
         Assert.True(database.SetUserToDatabase(TestSqlServer.DataSource, myName, user, "Secret1"))
-        Using connection As New SqlConnection("Data Source=" & TestSqlServer.DataSource & ";Initial Catalog=" & myName & ";User ID=" & user & ";Password=Secret1;")
+        Dim userDatabase As String = "Data Source=" & TestSqlServer.DataSource & ";Initial Catalog=" & myName & ";User ID=" & user & ";Password=Secret1;"
+        Using connection As New SqlConnection(userDatabase)
             connection.Open()
             Assert.Equal(myName, connection.Database)
         End Using
+        ' As an owner of the database, it reads the tables.
+        Assert.Equal(1, New SqlTable(userDatabase, "SettingsTable", "SELECT * FROM SettingsTable").Rows.Count)
         ' It is a user of that database only.
         Using other As New SqlConnection("Data Source=" & TestSqlServer.DataSource & ";Initial Catalog=" & TestSqlServer.NewItemsDatabase() & ";User ID=" & user & ";Password=Secret1;")
             Assert.Equal(4060, Assert.Throws(Of SqlException)(Sub() other.Open()).Number)
@@ -133,6 +143,12 @@ Public Class SqlDatabaseTests
         TestSqlServer.Run(myName, "DELETE FROM ClientTable")
         restorer.RestoreZipFile(TestSqlServer.DataSource, other, zip)
         Assert.Equal("Kund", TestSqlServer.Scalar(myName, "SELECT Name FROM ClientTable"))
+
+        ' From an archive that already lies in the data path, which stays.
+        TestSqlServer.Run(myName, "DELETE FROM ClientTable")
+        restorer.RestoreZipFile(TestSqlServer.DataSource, myDataPath, zip)
+        Assert.Equal("Kund", TestSqlServer.Scalar(myName, "SELECT Name FROM ClientTable"))
+        Assert.True(File.Exists(zip))
     End Sub
 
     <Fact>
@@ -158,6 +174,7 @@ Public Class SqlDatabaseTests
         Assert.Equal("", database.GetConnectionStringFromClientFile(Path.Combine(myDataPath, "Missing.belvodex")))
         Assert.Equal("Acme.belvodex", database.GetCompanyFilename(myDataPath, "Acme", cs))
         Assert.Equal("Acme(1).belvodex", database.GetCompanyFilename(myDataPath, "Acme", "Data Source=OTHER;Initial Catalog=Beta;"))
+        Assert.Equal("Acme(1).belvodex", database.GetCompanyFilename(myDataPath, "Acme", "Data Source=SRV;Initial Catalog=Beta;"))
 
         For Each folder As String In {"2", "3", "10", "notes"}
             Directory.CreateDirectory(Path.Combine(myDataPath, "Updates", folder))

@@ -57,6 +57,9 @@ Public Class SqlServerUserControlTests
         Assert.Equal("AdminServer", servers.Items(0))
         Assert.Equal(Environment.MachineName & "\SQLEXPRESS", servers.Text)
 
+        ' The user's own server goes before the SQLEXPRESS instance, also when it is one of those found.
+        Tools.SetRegistryValue("SqlServername", Environment.MachineName)
+        Assert.Equal(Environment.MachineName, Find(Of ComboBox)(ShowControl(), "ServerNameComboBox").Text)
         Tools.SetRegistryValue("SqlServername", "UserServer")
         Tools.SetRegistryValue("SqlUserName", "anna")
         Tools.SetRegistryValue("SqlIntegratedSecurity", False)

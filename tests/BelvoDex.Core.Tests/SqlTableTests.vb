@@ -80,6 +80,8 @@ Public Class SqlTableTests
         Assert.Equal("{S}Name", fields("Name"))
         Assert.Equal("{S}Sold", fields("Sold"))
 
+        ' A row added and not yet saved goes too.
+        table.Rows.Add(table.NewRow())
         table.DeleteAllRows()
         table.Save()
         Assert.Equal(1, CInt(table.RunQuery("SELECT COUNT(*) FROM Items", True)))

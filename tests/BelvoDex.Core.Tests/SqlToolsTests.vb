@@ -51,4 +51,15 @@ Public Class SqlToolsTests
         Assert.Equal(1, SqlTools.FilterString("fruit", table).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub FilterStringPassesOverAnEmptyDoubleCell()
+        Dim table As New DataTable
+        table.Columns.Add("Name", GetType(String))
+        table.Columns.Add("Weight", GetType(Double))
+        table.Rows.Add("Unweighed", DBNull.Value)
+        table.Rows.Add("Melon", 0.25)
+        Dim found As DataTable = SqlTools.FilterString("25", table)
+        Assert.Equal({"Melon"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))))
+    End Sub
+
 End Class

@@ -45,6 +45,15 @@ Public Class SystemInfoTests
         Dim previous As String = Mac(Adapters.First())
         Assert.Equal(previous, Tools.GetMacAddress(previous))
         Assert.Equal(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & previous, New MacAdress().GetMacAddress(previous))
+        ' An adapter listed after the IP-enabled one, a veth pair of this test's own, is found by its address too.
+        Process.Start(New ProcessStartInfo("ip", "link add bdxtest0 type veth peer name bdxtest1") With {.UseShellExecute = False}).WaitForExit()
+        Try
+            Dim later As String = Mac("/sys/class/net/bdxtest1")
+            Assert.Equal(later, Tools.GetMacAddress(later))
+            Assert.Equal(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & later, New MacAdress().GetMacAddress(later))
+        Finally
+            Process.Start(New ProcessStartInfo("ip", "link delete bdxtest0") With {.UseShellExecute = False}).WaitForExit()
+        End Try
     End Sub
 
 End Class

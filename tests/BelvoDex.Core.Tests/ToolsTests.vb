@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Microsoft.Win32
 
+<Collection("CurrentDirectory")>
 Public Class ToolsTests
 
     Private ReadOnly myFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "belvodex-" & Guid.NewGuid().ToString("N"))).FullName
@@ -132,6 +133,7 @@ Public Class RegistryTests
             Assert.Equal(RegistryValueKind.DWord, Registry.CurrentUser.OpenSubKey("Software\BelvoDex").GetValueKind("Count"))
             Assert.Equal("none", Tools.GetRegistryValue("Missing", "none"))
             Assert.Equal("none", Tools.GetRegistryValue("Missing", "none", "Sub\Key"))
+            Assert.Equal("none", Tools.GetRegistryValue("Missing", "none", "No\Such\Key"))
         Finally
             Registry.CurrentUser.DeleteSubKeyTree("Software\BelvoDex", False)
         End Try

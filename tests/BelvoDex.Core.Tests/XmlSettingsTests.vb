@@ -2,6 +2,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Threading
 
+<Collection("CurrentDirectory")>
 Public Class XmlSettingsTests
 
     <Fact>
@@ -18,6 +19,8 @@ Public Class XmlSettingsTests
             settings("Count") = 42
             settings("Rate") = "0,25"
             settings("Enabled") = "true"
+            settings("Saved") = True
+            settings("Motto") = "Always true"
             settings("Title") = "Kassa"
             settings("Removed") = "x"
             settings("Removed") = ""
@@ -29,11 +32,32 @@ Public Class XmlSettingsTests
             Assert.Equal(42, again("Count"))
             Assert.Equal(0.25F, again("Rate"))
             Assert.Equal(True, again("Enabled"))
+            Assert.Equal(CObj(True), again("Saved"))
+            Assert.Equal("Always true", again("Motto"))
             Assert.Equal("Kassa", again("Title"))
             Assert.Equal("", again("Removed"))
             Assert.Equal("", again("Unknown"))
             Directory.Delete(Path.GetDirectoryName(file), True)
         Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ABareFileNameInTheCurrentFolderAndADecimalWithAPeriod()
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Dim current As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "belvodex-" & Guid.NewGuid().ToString("N"))).FullName
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Try
+            Dim settings As New XmlSettings("settings.xml")
+            settings("Rate") = 1.5
+            Assert.True(File.Exists(Path.Combine(Environment.CurrentDirectory, "settings.xsd")))
+            Dim again As New XmlSettings("settings.xml")
+            Assert.Equal(CObj(1.5F), again("Rate"))
+            Directory.Delete(Environment.CurrentDirectory, True)
+        Finally
+            Environment.CurrentDirectory = current
             Thread.CurrentThread.CurrentCulture = culture
         End Try
     End Sub
