@@ -23,6 +23,7 @@ Namespace Infragistics.Win.UltraWinGrid
             Set(value As Object)
                 myDataSource = value
                 myRows.Clear()
+                Selected.Rows.Clear()
                 Invalidate()
             End Set
         End Property

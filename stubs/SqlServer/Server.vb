@@ -260,8 +260,9 @@ Public Class Server
 #Region "SQLite"
 
     Private Sub RunOnSqlite(session As Session, statement As String, parameters As Dictionary(Of String, Object), reply As TokenWriter, done As Byte, first As String)
-        ' A user who is not in the db_owner role has no rights on the tables.
-        If Not MayOpen(session.Login, session.WindowsLogin, session.Database, "db_owner") Then Throw New SqlError(229, "The " & first & " permission was denied on the database '" & session.Database & "'.")
+        ' A user who is not in the db_owner role has no rights on the tables. A Windows login, an
+        ' administrator, is let through without reading the catalog for each statement.
+        If Not session.WindowsLogin AndAlso Not MayOpen(session.Login, session.WindowsLogin, session.Database, "db_owner") Then Throw New SqlError(229, "The " & first & " permission was denied on the database '" & session.Database & "'.")
         If session.FmtOnly AndAlso first <> "SELECT" Then
             reply.WriteDone(done, TokenWriter.DoneMore, 0, 0)
             Return
