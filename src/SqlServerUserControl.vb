@@ -9,7 +9,7 @@ Public Class SqlServerUserControl
     Inherits System.Windows.Forms.UserControl
 
     Private myDefaultDatabasePath As String = ""
-    Private myIsInitizing As Boolean = True
+    Private myIsInitializing As Boolean = True
     Public Sub New(defaultDatabasePath As String)
 
         ' This call is required by the Windows Form Designer.
@@ -23,7 +23,7 @@ Public Class SqlServerUserControl
     Private Sub SqlServerUserControl_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Try
 
-            Dim DefaultServernamne As String = ""
+            Dim DefaultServerName As String = ""
             With ServerNameComboBox
                 .Items.Clear()
                 .SelectedText = ""
@@ -31,8 +31,8 @@ Public Class SqlServerUserControl
                 .SelectionStart = 1
             End With
 
-            Dim AdminSQLPass As Boolean = False
-            Dim AdminPathPass As Boolean = False
+            Dim AdminSQLReadOnly As Boolean = False
+            Dim AdminPathReadOnly As Boolean = False
 
             'Get administratorsettings
             Try
@@ -40,12 +40,12 @@ Public Class SqlServerUserControl
                 Dim key As RegistryKey = OpenRegistrySubKey(RegistryHive.LocalMachine, "Software\BelvoDex", True)
 
                 If key IsNot Nothing Then
-                    DefaultServernamne = key.GetValue("SqlServername", "")
+                    DefaultServerName = key.GetValue("SqlServername", "")
 
-                    If DefaultServernamne.Length > 0 Then
+                    If DefaultServerName.Length > 0 Then
                         With ServerNameComboBox
-                            .Items.Add(DefaultServernamne)
-                            .Text = DefaultServernamne
+                            .Items.Add(DefaultServerName)
+                            .Text = DefaultServerName
                         End With
                     End If
 
@@ -57,11 +57,11 @@ Public Class SqlServerUserControl
                     DatabasePathTextBox.Text = key.GetValue("SqlDatabasePath", myDefaultDatabasePath)
 
 
-                    AdminSQLPass = key.GetValue("SqlReadOnly")
-                    AdminSQLCheckBox.Checked = AdminSQLPass
+                    AdminSQLReadOnly = key.GetValue("SqlReadOnly")
+                    AdminSQLCheckBox.Checked = AdminSQLReadOnly
 
-                    AdminPathPass = key.GetValue("SqlDataReadOnly")
-                    AdminPathCheckBox.Checked = AdminPathPass
+                    AdminPathReadOnly = key.GetValue("SqlDataReadOnly")
+                    AdminPathCheckBox.Checked = AdminPathReadOnly
 
                     AdminPasswordTextBox.Text = DecryptString128Bit(key.GetValue("SqlAdminPassword"), "ENCRYPTION_KEY_PLACEHOLDER")
 
@@ -72,9 +72,9 @@ Public Class SqlServerUserControl
 
 
             'Gets the names of the SQL servers registered on the computer
-            Logg($"SQLServers.Count: {ServerNameComboBox.Items.Count} {AdminSQLPass}")
+            Logg($"SQLServers.Count: {ServerNameComboBox.Items.Count} {AdminSQLReadOnly}")
             Try
-                If Not AdminSQLPass Or ServerNameComboBox.Items.Count = 0 Then
+                If Not AdminSQLReadOnly Or ServerNameComboBox.Items.Count = 0 Then
                     Logg("SqlServerUserControl.Load.GetSqlServersInRegistry")
                     Dim SQLServers As List(Of String) = BelvoDex.Core.SqlServers.GetSqlServersInRegistry()
 
@@ -85,18 +85,18 @@ Public Class SqlServerUserControl
                     Next
 
                     ''Om det finns en defaultinställning i registret går den före detta
-                    DefaultServernamne = GetRegistryValue("SqlServername", "", "")
-                    If DefaultServernamne.Length > 0 Then
+                    DefaultServerName = GetRegistryValue("SqlServername", "", "")
+                    If DefaultServerName.Length > 0 Then
                         'Kolla att servernamnet finns med i listan
                         Dim ServerFound As Boolean = False
                         For ServerNo As Integer = 0 To SQLServers.Count - 1
-                            If SQLServers(ServerNo).ToString.ToLower = DefaultServernamne.ToLower Then
+                            If SQLServers(ServerNo).ToString.ToLower = DefaultServerName.ToLower Then
                                 ServerFound = True
                                 Exit For
                             End If
                         Next
 
-                        If ServerFound Then ServerNameComboBox.SelectedIndex = ServerNameComboBox.FindStringExact(DefaultServernamne) Else ServerNameComboBox.Text = DefaultServernamne
+                        If ServerFound Then ServerNameComboBox.SelectedIndex = ServerNameComboBox.FindStringExact(DefaultServerName) Else ServerNameComboBox.Text = DefaultServerName
                     End If
 
 
@@ -107,7 +107,7 @@ Public Class SqlServerUserControl
 
                 End If
 
-                If Not AdminPathPass Then
+                If Not AdminPathReadOnly Then
                     DatabasePathTextBox.Text = GetRegistryValue("DatabasePath", myDefaultDatabasePath, "")
                 End If
 
@@ -119,7 +119,7 @@ Public Class SqlServerUserControl
             End Try
 
             'Anpassa skärmen
-            Logg($"SQLServers.Count: {ServerNameComboBox.Items.Count} {AdminSQLPass}")
+            Logg($"SQLServers.Count: {ServerNameComboBox.Items.Count} {AdminSQLReadOnly}")
             With ServerNameComboBox
                 .SelectionLength = 0
                 .SelectionStart = .Text.Length
@@ -143,7 +143,7 @@ Public Class SqlServerUserControl
                 .Visible = True
                 .BringToFront()
             End With
-            myIsInitizing = False
+            myIsInitializing = False
 
         Catch ex As Exception
             Throw ex
@@ -286,8 +286,8 @@ Public Class SqlServerUserControl
         ConnectionPictureBox_Click(sender, Nothing)
     End Sub
 
-    Private Sub AdminPaswordTextBox_TextChanged(sender As Object, e As EventArgs) Handles AdminPasswordTextBox.TextChanged, AdminSQLCheckBox.CheckedChanged, AdminPathCheckBox.CheckedChanged
-        If Not myIsInitizing Then
+    Private Sub AdminPasswordTextBox_TextChanged(sender As Object, e As EventArgs) Handles AdminPasswordTextBox.TextChanged, AdminSQLCheckBox.CheckedChanged, AdminPathCheckBox.CheckedChanged
+        If Not myIsInitializing Then
             UnlockPasswordTextBox.Text = AdminPasswordTextBox.Text
         End If
 
@@ -298,17 +298,17 @@ Public Class SqlServerUserControl
         Try
             Dim key As Microsoft.Win32.RegistryKey = OpenRegistrySubKey(Microsoft.Win32.RegistryHive.LocalMachine, "Software\BelvoDex", False)
             If key IsNot Nothing Then
-                Dim AdminSQLPass As Boolean = key.GetValue("SqlReadOnly", False)
-                ServerNameComboBox.Enabled = Not AdminSQLPass
-                AuthenticateSQLRadioButton.Enabled = Not AdminSQLPass
-                IntegratedRadioButton.Enabled = Not AdminSQLPass
-                PasswordTextBox.ReadOnly = AdminSQLPass
-                UserNameTextBox.ReadOnly = AdminSQLPass
-                TestConnectionButton.Enabled = Not AdminSQLPass
+                Dim AdminSQLReadOnly As Boolean = key.GetValue("SqlReadOnly", False)
+                ServerNameComboBox.Enabled = Not AdminSQLReadOnly
+                AuthenticateSQLRadioButton.Enabled = Not AdminSQLReadOnly
+                IntegratedRadioButton.Enabled = Not AdminSQLReadOnly
+                PasswordTextBox.ReadOnly = AdminSQLReadOnly
+                UserNameTextBox.ReadOnly = AdminSQLReadOnly
+                TestConnectionButton.Enabled = Not AdminSQLReadOnly
 
-                Dim AdminPathPass As Boolean = key.GetValue("SqlDataReadOnly", False)
-                DatabasePathTextBox.ReadOnly = AdminPathPass
-                DatabasePathButton.Enabled = Not AdminPathPass
+                Dim AdminPathReadOnly As Boolean = key.GetValue("SqlDataReadOnly", False)
+                DatabasePathTextBox.ReadOnly = AdminPathReadOnly
+                DatabasePathButton.Enabled = Not AdminPathReadOnly
             End If
         Catch ex As Exception
         End Try
@@ -316,7 +316,7 @@ Public Class SqlServerUserControl
     End Sub
 
     Private Sub UserNameTextBox_Leave(sender As Object, e As System.EventArgs) Handles UserNameTextBox.Leave, PasswordTextBox.Leave, DatabasePathTextBox.TextChanged, AuthenticateSQLRadioButton.CheckedChanged, IntegratedRadioButton.CheckedChanged
-        If Not myIsInitizing Then
+        If Not myIsInitializing Then
             SetRegistryValue("SqlServername", ServerNameComboBox.Text)
             SetRegistryValue("SqlUserName", UserNameTextBox.Text)
             SetRegistryValue("SqlPassword", PasswordTextBox.Text)
