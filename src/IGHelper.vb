@@ -18,7 +18,7 @@ Public Class IGHelper
         Private MenuImage(0) As Object
         Private MenuFirstInGroup(0) As Boolean
         Private MenuEnabled(0) As Boolean
-        Private MenuVisisble(0) As Boolean
+        Private MenuVisible(0) As Boolean
         Private MenuCheckBox(0) As Boolean
         Private MenuChecked(0) As Boolean
         Private MenuOptionSet(0) As String
@@ -30,7 +30,6 @@ Public Class IGHelper
         Sub New(ByVal ToolBarManager As UltraToolbarsManager, key As String, text As String, dockedRow As Integer, dockedColumn As Integer, type As ToolBarType, Optional visible As Boolean = True, Optional dockedPosition As DockedPosition = DockedPosition.Top)
             MenuKey = key
             Me.TBM = ToolBarManager
-            Dim _TBMenuBar As New Infragistics.Win.UltraWinToolbars.UltraToolbar(key)
             Me.TBM.Toolbars.AddToolbar(key)
             ' key names the toolbar and, through MenuKey, is where all top-level tools added later
             ' are placed.
@@ -78,7 +77,7 @@ Public Class IGHelper
             ReDim Preserve MenuImage(c)
             ReDim Preserve MenuFirstInGroup(c)
             ReDim Preserve MenuEnabled(c)
-            ReDim Preserve MenuVisisble(c)
+            ReDim Preserve MenuVisible(c)
             ReDim Preserve MenuCheckBox(c)
             ReDim Preserve MenuChecked(c)
             ReDim Preserve MenuOptionSet(c)
@@ -90,7 +89,7 @@ Public Class IGHelper
             MenuImage(c) = image
             MenuEnabled(c) = enabled
             MenuFirstInGroup(c) = firstInGroup
-            MenuVisisble(c) = visible
+            MenuVisible(c) = visible
             MenuCheckBox(c) = checkBox
             MenuChecked(c) = checked
             MenuOptionSet(c) = optionSet
@@ -102,12 +101,12 @@ Public Class IGHelper
                 ' into MenuCaptionsOn. The first call restores the stored captions with their
                 ' mnemonics, the next strips every "&", and later calls keep alternating.
                 For Each key In MenuCaptionKeys
-                    TBM.Toolbars.Item(MenuKey).Tools.Item(key).Sharedprops.Caption = MenuCaptionsOn.Item(key)
+                    TBM.Toolbars.Item(MenuKey).Tools.Item(key).SharedProps.Caption = MenuCaptionsOn.Item(key)
                 Next
                 AltOn = True
             Else
                 For Each key In MenuCaptionKeys
-                    TBM.Toolbars.Item(MenuKey).Tools.Item(key).Sharedprops.Caption = MenuCaptionsOn.Item(key).ToString.Replace("&", "")
+                    TBM.Toolbars.Item(MenuKey).Tools.Item(key).SharedProps.Caption = MenuCaptionsOn.Item(key).ToString.Replace("&", "")
                 Next
                 AltOn = False
             End If
@@ -136,17 +135,17 @@ Public Class IGHelper
                 Dim i As Integer
                 Dim hasChildren As Boolean = False
                 Dim key As String = ""
-                Dim s As String = ""
+                Dim caption As String = ""
                 ' Index 0 of every entry array is an unused slot, so entries run from 1. A parent
                 ' must be added before its children, because each child looks up its parent in
                 ' TBM.Tools and casts it to PopupMenuTool. An entry becomes a popup only when
                 ' HasChilds finds a key below it.
                 For i = 1 To MenuKeys.Length - 1
                     key = MenuKeys(i)
-                    s = MenuCaptions(i)
+                    caption = MenuCaptions(i)
                     If key.IndexOf(".") = -1 Then
                         MenuCaptionKeys.Add(key)
-                        MenuCaptionsOn.Add(s, key)
+                        MenuCaptionsOn.Add(caption, key)
                     End If
                     If System.Diagnostics.Debugger.IsAttached Then
                         System.Diagnostics.Debug.Print(key)
@@ -158,12 +157,12 @@ Public Class IGHelper
                     If hasChildren Then
                         Dim newTool As New PopupMenuTool(key)
                         newTool.SharedProps.Enabled = MenuEnabled(i)
-                        newTool.SharedProps.Visible = MenuVisisble(i)
+                        newTool.SharedProps.Visible = MenuVisible(i)
                         newTool.SharedProps.AppearancesSmall.Appearance.Image = MenuImage(i)
                         TBM.Tools.Add(newTool)
                         If key.IndexOf(".") > -1 Then
 
-                            newTool.SharedProps.Caption = s
+                            newTool.SharedProps.Caption = caption
                             ' The parent is everything before the last dot: "File.Recent.Doc1"
                             ' goes under "File.Recent", which must already be a rendered popup.
                             Dim parentKey As String = key.Substring(0, key.LastIndexOf("."))
@@ -171,7 +170,7 @@ Public Class IGHelper
                             DirectCast(TBM.Tools.Item(parentKey), PopupMenuTool).Tools.Item(key).InstanceProps.IsFirstInGroup = MenuFirstInGroup(i)
 
                         Else
-                            newTool.SharedProps.Caption = s
+                            newTool.SharedProps.Caption = caption
                             TBM.Toolbars.Item(MenuKey).Tools.AddTool(key)
                             TBM.Toolbars.Item(MenuKey).Tools.Item(key).InstanceProps.IsFirstInGroup = MenuFirstInGroup(i)
                         End If
@@ -200,10 +199,10 @@ Public Class IGHelper
                             newtool = New ButtonTool(key)
                         End If
 
-                        newtool.SharedProps.Caption = s
+                        newtool.SharedProps.Caption = caption
                         newtool.SharedProps.Shortcut = MenuShortCut(i)
                         newtool.SharedProps.Enabled = MenuEnabled(i)
-                        newtool.SharedProps.Visible = MenuVisisble(i)
+                        newtool.SharedProps.Visible = MenuVisible(i)
                         newtool.SharedProps.AppearancesSmall.Appearance.Image = MenuImage(i)
                         TBM.Tools.Add(newtool)
 
@@ -326,7 +325,7 @@ Public Class IGHelper
 
                 grid.UpdateData()
             Catch ex As Exception
-                Throw New IGHelperGridException(String.Format("An error occured while trying to add a datarow to grid through UI"), ex)
+                Throw New IGHelperGridException("An error occured while trying to add a datarow to grid through UI", ex)
             End Try
         End Sub
 
@@ -487,10 +486,10 @@ Public Class IGHelper
                 ' 0: "A,B" gives A 0 and B 1. An unknown name throws before any column is
                 ' unhidden.
                 columns = "," & columns & ","
-                Dim arrc As String() = columns.Split(","c)
-                For i = 0 To arrc.Length - 1
-                    If arrc(i).Length > 0 Then
-                        band.Columns(arrc(i)).Header.VisiblePosition = i - 1
+                Dim columnKeys As String() = columns.Split(","c)
+                For i = 0 To columnKeys.Length - 1
+                    If columnKeys(i).Length > 0 Then
+                        band.Columns(columnKeys(i)).Header.VisiblePosition = i - 1
                     End If
                 Next
 
