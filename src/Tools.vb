@@ -104,9 +104,9 @@ Public Class Tools
         Try
             If System.Diagnostics.Debugger.IsAttached Then
                 Dim t As New StackTrace(2)
-                Dim methods As String = t.GetFrame(1).GetMethod.Name.ToString() + vbCrLf + vbTab + t.GetFrame(0).GetMethod.Name.ToString()
+                Dim methods As String = t.GetFrame(1).GetMethod.Name + vbCrLf + vbTab + t.GetFrame(0).GetMethod.Name
                 t = New StackTrace(1)
-                methods = methods + vbCrLf + vbTab + vbTab + t.GetFrame(0).GetMethod.Name.ToString()
+                methods = methods + vbCrLf + vbTab + vbTab + t.GetFrame(0).GetMethod.Name
 
                 Console.WriteLine(methods + " " + message)
             End If
@@ -131,7 +131,7 @@ Public Class Tools
             'ERROR-HANDLING:
             Dim track As DataTable = GetErrorLogTable()
 
-            Dim fileName As String = Environment.CurrentDirectory & "\BelvoDex.Exceptions.xml"
+            Dim fileName As String = LogFileName
             If licenseKey.Length = 0 Then
                 licenseEmail = CStr(GetRegistryValue("LicenseKey", "", "License"))
                 licenseKey = CStr(GetRegistryValue("LicenseKey", ""))
@@ -142,13 +142,13 @@ Public Class Tools
             If track.Rows.Count > 10 Then track.Rows.Clear()
 
             Dim myComputer As New Microsoft.VisualBasic.Devices.Computer
-            Dim proces As String = GetProcessInfo()
+            Dim processInfo As String = GetProcessInfo()
 
 
             Dim tr As DataRow = track.NewRow()
             tr.Item("Created") = Date.Now
             tr.Item("Version") = softwareVersion
-            tr.Item("ComputerName") = Environment.MachineName.ToString
+            tr.Item("ComputerName") = Environment.MachineName
             tr.Item("OSFullName") = myComputer.Info.OSFullName
             tr.Item("OSArchitecture") = GetOSInfo("OSArchitecture")
 
@@ -192,7 +192,7 @@ Public Class Tools
                 tr.Item("InnerStackTrace") = ""
             End If
 
-            tr.Item("ProcessInfo") = proces
+            tr.Item("ProcessInfo") = processInfo
 
             track.Rows.Add(tr)
 
@@ -232,12 +232,12 @@ Public Class Tools
             list.Sort() 'Sorted through RunningProcess.CompareTo, largest first
 
             Dim br As String = "<br />"
-            Dim start As String = "<span style='color:#666666; margin-top:5px;'>"
-            Dim eind As String = "</span>"
+            Dim spanStart As String = "<span style='color:#666666; margin-top:5px;'>"
+            Dim spanEnd As String = "</span>"
 
             Dim info As String = br
             For Each p As RunningProcess In list
-                info += String.Format("{0:0,0} {1}kB{2} {3} {4}{5}{6}<br />", p.Memory, start, eind, p.Name, start, p.StartDate, eind)
+                info += String.Format("{0:0,0} {1}kB{2} {3} {4}{5}{6}<br />", p.Memory, spanStart, spanEnd, p.Name, spanStart, p.StartDate, spanEnd)
             Next
 
             Return info
@@ -297,28 +297,28 @@ Public Class Tools
     Public Shared Function GetOSInfo(Optional ByVal propertyName As String = "") As String
         Dim Info As String = "32-bit"
         Dim OS As ManagementClass = Nothing
-        Dim Properties As ManagementObject
-        Dim PropertiesE As PropertyDataCollection.PropertyDataEnumerator
-        Dim Propertie As PropertyData
+        Dim instance As ManagementObject
+        Dim propertyEnumerator As PropertyDataCollection.PropertyDataEnumerator
+        Dim propertyData As PropertyData
         Try
             OS = New ManagementClass("Win32_OperatingSystem")
 
-            For Each Properties In OS.GetInstances
+            For Each instance In OS.GetInstances
 
-                PropertiesE = Properties.Properties.GetEnumerator
+                propertyEnumerator = instance.Properties.GetEnumerator
 
-                Do While PropertiesE.MoveNext
-                    Propertie = PropertiesE.Current
+                Do While propertyEnumerator.MoveNext
+                    propertyData = propertyEnumerator.Current
 
                     If propertyName.Length = 0 Then
                         Try
-                            Info &= Propertie.Name.ToString & ": " & Propertie.Value.ToString & vbCrLf
+                            Info &= propertyData.Name & ": " & propertyData.Value.ToString & vbCrLf
                         Catch ex As Exception
 
                         End Try
                     Else
-                        If Propertie.Name = propertyName Then
-                            Info = Propertie.Value.ToString
+                        If propertyData.Name = propertyName Then
+                            Info = propertyData.Value.ToString
                             Exit Do
                         End If
                     End If
@@ -532,7 +532,6 @@ Public Class Tools
             Dim mc As New ManagementClass("Win32_NetworkAdapterConfiguration")
             Dim moc As ManagementObjectCollection = mc.GetInstances()
 
-            Dim MACAddress2 As String = ""
             Dim mo As ManagementObject
             For Each mo In moc
                 If PreviousAddress.Length > 0 And mo("MacAddress") = PreviousAddress Then
