@@ -9,20 +9,20 @@ Public Class MacAdress
     ''' </summary>
     Function GetMacAddress(Optional ByVal PreviousAddress As String = "") As String
         Try
-            Dim Server As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\"
+            Dim applicationDataFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\"
 
             Dim mc As ManagementClass = New ManagementClass("Win32_NetworkAdapterConfiguration")
             Dim moc As ManagementObjectCollection = mc.GetInstances()
-            Dim Str As String = ""
+            Dim macAddress As String = ""
             For Each mo As ManagementObject In moc
                 If (PreviousAddress.Length > 0 And mo("MacAddress") = PreviousAddress) Then
 
-                    Str = mo("MacAddress").ToString()
+                    macAddress = mo("MacAddress").ToString()
                     Exit For
                 Else
-                    If mo("IPEnabled") = True And Str.Length = 0 Then
+                    If mo("IPEnabled") = True And macAddress.Length = 0 Then
 
-                        Str = mo("MacAddress").ToString()
+                        macAddress = mo("MacAddress").ToString()
 
                         If PreviousAddress.Length = 0 Then Exit For
 
@@ -31,7 +31,7 @@ Public Class MacAdress
                 End If
             Next
 
-            Return Server & Str
+            Return applicationDataFolder & macAddress
         Catch ex As Exception
             Throw New Exception("Can´t return MAC address", ex)
         End Try
