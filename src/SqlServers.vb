@@ -107,16 +107,16 @@ Public Class SqlServers
             Dim sources As DataTable = sdsEnumerator.GetDataSources
 
             For Each source As DataRow In sources.Rows
-                Dim source_name_temp As String = source("ServerName").ToString()
+                Dim sourceName As String = source("ServerName").ToString()
 
-                Dim instance_name_temp As String = source("InstanceName").ToString()
+                Dim instanceName As String = source("InstanceName").ToString()
                 ' A blank InstanceName is a default instance; otherwise SRV plus SQLEXPRESS
                 ' becomes SRV\SQLEXPRESS.
-                If (Not instance_name_temp.Equals(String.Empty)) Then
-                    source_name_temp += String.Format("\{0}", instance_name_temp)
+                If (Not instanceName.Equals(String.Empty)) Then
+                    sourceName += String.Format("\{0}", instanceName)
                 End If
 
-                retrievedList.Add(source_name_temp)
+                retrievedList.Add(sourceName)
             Next
 
             If shouldSortList Then
