@@ -99,11 +99,10 @@ Public Class SQLData
         Try
             ' Replaces every {DataBaseName} placeholder in the script.
             Dim createSql As String = My.Computer.FileSystem.ReadAllText(scriptFile).Replace("{DataBaseName}", dataBaseName)
-            Dim connect As SqlConnection = Connection
             Dim command As New SqlCommand
-            command.Connection = connect
+            command.Connection = Connection
             command.CommandText = createSql
-            connect.Open()
+            Connection.Open()
             ' The whole script runs as one batch. Failure throws and never returns False.
             command.ExecuteNonQuery()
             Return True
@@ -122,15 +121,15 @@ Public Class SQLData
             Dim NewCon = New SqlConnection(_Database)
             cmd = New SqlCommand(sql, NewCon)
             Dim da As New SqlDataAdapter(cmd)
-            Dim ds As New SqlTable
+            Dim table As New SqlTable
             If Not schemaOnly Then
-                da.Fill(ds)
+                da.Fill(table)
             Else
                 ' Loads only columns and keys, with no rows, using the adapter's mappings.
-                da.FillSchema(ds, System.Data.SchemaType.Mapped)
+                da.FillSchema(table, System.Data.SchemaType.Mapped)
             End If
-            ds.TableName = tableName
-            Return ds
+            table.TableName = tableName
+            Return table
         Catch ex As Exception
             Throw New DataException("An unhandled error occured while retrieving table! ", sql, ex)
         Finally
