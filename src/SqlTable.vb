@@ -179,14 +179,14 @@ Public Class SqlTable
 
 	Public Function GetFields() As SortedList
 		Dim fieldsList As New SortedList()
-		Dim tipo As String = ""
+		Dim typeCode As String = ""
 		For Each column As DataColumn In Columns
 			If column.DataType Is Type.GetType("System.String") Or column.DataType Is Type.GetType("System.DateTime") Then
-				tipo = "{S}"
+				typeCode = "{S}"
 			Else
-				tipo = "{N}"
+				typeCode = "{N}"
 			End If
-			fieldsList.Add(column.ColumnName, tipo + "" + column.ColumnName)
+			fieldsList.Add(column.ColumnName, typeCode + column.ColumnName)
 		Next
 		Return fieldsList
 	End Function
