@@ -18,73 +18,72 @@ Public Class SqlTools
     Public Overloads Shared Function GetAllColumnFilterString(ByVal table As SqlTable, ByVal searchText As String) As String
         Dim result As String = ""
         If searchText.Length > 0 Then
-            Dim rows As String() = " ".Split(New Char() {" "c})
+            Dim words As String() = " ".Split(New Char() {" "c})
             If searchText.Contains("""") Then
-                Dim columns As String() = searchText.Split(New Char() {""""c})
-                Dim cell As String = ""
-                If columns.Length > 0 Then
-                    For n As Integer = 0 To columns.Length - 1
-                        If columns(n).Trim.Length > 0 Then
-                            cell = cell + If(n Mod 2 = 0, columns(n).Trim, columns(n)) + "#"
+                Dim parts As String() = searchText.Split(New Char() {""""c})
+                Dim joined As String = ""
+                If parts.Length > 0 Then
+                    For n As Integer = 0 To parts.Length - 1
+                        If parts(n).Trim.Length > 0 Then
+                            joined = joined + If(n Mod 2 = 0, parts(n).Trim, parts(n)) + "#"
                         End If
                     Next
-                    rows = cell.Split(New Char() {"#"c})
+                    words = joined.Split(New Char() {"#"c})
                 End If
             Else
-                rows = searchText.Split(New Char() {" "c})
+                words = searchText.Split(New Char() {" "c})
             End If
-            If rows(0).Length > 0 Then
-                Dim where As String = ""
-                Dim sep As String = ""
+            If words(0).Length > 0 Then
+                Dim connector As String = ""
                 For Each col As DataColumn In table.Columns
                     Dim type As String = col.DataType.ToString()
                     Select Case type
                         Case "System.String"
-                            For n As Integer = 0 To rows.Length - 1
+                            For n As Integer = 0 To words.Length - 1
                                 result = result + String.Format("{0}{1} LIKE '%{2}%'", _
-                                  where, col.Caption, rows(n).Replace("'", "''"))
-                                where = " AND "
+                                  connector, col.Caption, words(n).Replace("'", "''"))
+                                connector = " AND "
                             Next
 
-                            where = " OR "
+                            connector = " OR "
                             Exit Select
                         Case "System.Int32", "System.Int64"
-                            Dim outer As String = ""
-                            For n As Integer = 0 To rows.Length - 1
-                                If IsNumeric(rows(n)) Then
-                                    outer = outer + String.Format("{0}{1}={2}", where, col.Caption, rows(n))
-                                    where = " AND "
+                            Dim columnFilter As String = ""
+                            For n As Integer = 0 To words.Length - 1
+                                If IsNumeric(words(n)) Then
+                                    columnFilter = columnFilter + String.Format("{0}{1}={2}", connector, col.Caption, words(n))
+                                    connector = " AND "
                                 End If
                             Next
-                            If outer.Length > 0 Then
-                                where = " OR "
-                                result = result + outer
+                            If columnFilter.Length > 0 Then
+                                connector = " OR "
+                                result = result + columnFilter
                             End If
                             Exit Select
                         Case "System.Decimal"
-                            Dim outer As String = ""
-                            For n As Integer = 0 To rows.Length - 1
-                                If IsNumeric(rows(n)) Then
-                                    outer = outer + String.Format("{0}CONVERT(VarChar,{1}) LIKE '%{2}%'", where, col.Caption, rows(n).Replace("'", "''"))
-                                    where = " AND "
+                            Dim columnFilter As String = ""
+                            For n As Integer = 0 To words.Length - 1
+                                If IsNumeric(words(n)) Then
+                                    columnFilter = columnFilter + String.Format("{0}CONVERT(VarChar,{1}) LIKE '%{2}%'", connector, col.Caption, words(n).Replace("'", "''"))
+                                    connector = " AND "
                                 End If
                             Next
-                            If outer.Length > 0 Then
-                                where = " OR "
-                                result = result + outer
+                            If columnFilter.Length > 0 Then
+                                connector = " OR "
+                                result = result + columnFilter
                             End If
                             Exit Select
                         Case "System.DateTime"
-                            Dim outer As String = ""
-                            For n As Integer = 0 To rows.Length - 1
-                                If IsDate(rows(n)) Then
-                                    outer = outer + String.Format("{0}convert(varchar(19),{1},120) like '%{2}%'", where, col.Caption, rows(n).Replace("'", "''"))
-                                    where = " and "
+                            Dim columnFilter As String = ""
+                            For n As Integer = 0 To words.Length - 1
+                                If IsDate(words(n)) Then
+                                    columnFilter = columnFilter + String.Format("{0}convert(varchar(19),{1},120) like '%{2}%'", connector, col.Caption, words(n).Replace("'", "''"))
+                                    connector = " and "
                                 End If
                             Next
-                            If outer.Length > 0 Then
-                                where = " OR "
-                                result = result + outer
+                            If columnFilter.Length > 0 Then
+                                connector = " OR "
+                                result = result + columnFilter
                             End If
                             Exit Select
                     End Select
@@ -104,7 +103,7 @@ Public Class SqlTools
 
         ' list to hold split squence
         Dim result As List(Of String) = New List(Of String)()
-        Dim result2 As List(Of String) = New List(Of String)()
+        Dim searchList As List(Of String) = New List(Of String)()
 
         ' Regex pattern returning substring inside quotes
         Dim r As Regex = New Regex("""(?<InQuote>[^""]*)""")
@@ -129,39 +128,38 @@ Public Class SqlTools
         'удаляем пустые строки
         For Each itm In result
             If itm <> "" Then
-                result2.Add(itm)
+                searchList.Add(itm)
             End If
         Next
 
-        Return SearchData(result2, data)
+        Return SearchData(searchList, data)
     End Function
 
     Public Shared Function SearchData(ByVal searchlist As List(Of String), ByVal data As DataTable) As DataTable
 
-        Dim result As DataTable = New DataTable()
-        result = data
-        Dim lastData As DataTable = New DataTable
+        Dim result As DataTable = data
+        Dim lastData As DataTable
 
         For Each searchString As String In searchlist
 
-            Dim a = 0
+            Dim matchedRows = 0
             lastData = result.Copy()
 
-            For Each vColumn As DataColumn In data.Columns
+            For Each column As DataColumn In data.Columns
 
-                If vColumn.DataType.FullName = "System.Decimal" Then
+                If column.DataType.FullName = "System.Decimal" Then
                     Try
 
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Decimal?)(vColumn.ColumnName).Equals(Decimal.Parse(searchString)) Select dt
+                        Dim query = From row In lastData.AsEnumerable() Where row.Field(Of Decimal?)(column.ColumnName).Equals(Decimal.Parse(searchString)) Select row
 
                         If query.ToList.Count <> 0 Then
 
-                            If a <> 0 Then
-                                Dim mm As DataTable = query.CopyToDataTable
-                                result.Merge(mm)
+                            If matchedRows <> 0 Then
+                                Dim matches As DataTable = query.CopyToDataTable
+                                result.Merge(matches)
                             Else
                                 result = query.CopyToDataTable
-                                a = result.Rows.Count
+                                matchedRows = result.Rows.Count
                             End If
                         End If
                     Catch ex As Exception
@@ -169,37 +167,18 @@ Public Class SqlTools
                     End Try
                 End If
 
-                If vColumn.DataType.FullName = "System.Double" Then
+                If column.DataType.FullName = "System.Double" Then
                     Try
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of Double?)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
+                        Dim query = From row In lastData.AsEnumerable() Where row.Field(Of Double?)(column.ColumnName).ToString.Contains(searchString) Select row
                         If query.ToList.Count <> 0 Then
 
-                            If a = 0 Then
+                            If matchedRows = 0 Then
                                 result = query.CopyToDataTable
-                                a = result.Rows.Count
+                                matchedRows = result.Rows.Count
                             Else
-                                Dim mm As DataTable = query.CopyToDataTable
+                                Dim matches As DataTable = query.CopyToDataTable
 
-                                result.Merge(mm)
-                            End If
-
-                        End If
-                    Catch ex As Exception
-                        Throw
-                    End Try
-                End If
-                If vColumn.DataType.FullName = "System.Int16" OrElse vColumn.DataType.FullName = "System.Int32" OrElse vColumn.DataType.FullName = "System.Int64" Then
-                    Try
-                        Dim query = From dt In lastData.AsEnumerable() Where dt(vColumn.ColumnName).ToString.Contains(searchString) Select dt
-                        If query.ToList.Count <> 0 Then
-
-                            If a = 0 Then
-                                result = query.CopyToDataTable
-                                a = result.Rows.Count
-                            Else
-                                Dim mm As DataTable = query.CopyToDataTable
-
-                                result.Merge(mm)
+                                result.Merge(matches)
                             End If
 
                         End If
@@ -207,19 +186,38 @@ Public Class SqlTools
                         Throw
                     End Try
                 End If
-
-                If vColumn.DataType.FullName = "System.DateTime" Then
+                If column.DataType.FullName = "System.Int16" OrElse column.DataType.FullName = "System.Int32" OrElse column.DataType.FullName = "System.Int64" Then
                     Try
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of DateTime?)(vColumn.ColumnName).ToString.Contains(searchString) Select dt
+                        Dim query = From row In lastData.AsEnumerable() Where row(column.ColumnName).ToString.Contains(searchString) Select row
                         If query.ToList.Count <> 0 Then
 
-                            If a = 0 Then
+                            If matchedRows = 0 Then
                                 result = query.CopyToDataTable
-                                a = result.Rows.Count
+                                matchedRows = result.Rows.Count
                             Else
-                                Dim mm As DataTable = query.CopyToDataTable
+                                Dim matches As DataTable = query.CopyToDataTable
 
-                                result.Merge(mm)
+                                result.Merge(matches)
+                            End If
+
+                        End If
+                    Catch ex As Exception
+                        Throw
+                    End Try
+                End If
+
+                If column.DataType.FullName = "System.DateTime" Then
+                    Try
+                        Dim query = From row In lastData.AsEnumerable() Where row.Field(Of DateTime?)(column.ColumnName).ToString.Contains(searchString) Select row
+                        If query.ToList.Count <> 0 Then
+
+                            If matchedRows = 0 Then
+                                result = query.CopyToDataTable
+                                matchedRows = result.Rows.Count
+                            Else
+                                Dim matches As DataTable = query.CopyToDataTable
+
+                                result.Merge(matches)
                             End If
 
                         End If
@@ -228,17 +226,17 @@ Public Class SqlTools
                     End Try
                 End If
 
-                If vColumn.DataType.FullName = "System.String" Then
+                If column.DataType.FullName = "System.String" Then
                     Try
-                        Dim query = From dt In lastData.AsEnumerable() Where dt.Field(Of String)(vColumn.ColumnName) IsNot Nothing AndAlso dt.Field(Of String)(vColumn.ColumnName).ToLower.Contains(searchString.ToLower) Select dt
+                        Dim query = From row In lastData.AsEnumerable() Where row.Field(Of String)(column.ColumnName) IsNot Nothing AndAlso row.Field(Of String)(column.ColumnName).ToLower.Contains(searchString.ToLower) Select row
                         If query.ToList.Count <> 0 Then
 
-                            If a <> 0 Then
-                                Dim mm As DataTable = query.CopyToDataTable
-                                result.Merge(mm)
+                            If matchedRows <> 0 Then
+                                Dim matches As DataTable = query.CopyToDataTable
+                                result.Merge(matches)
                             Else
                                 result = query.CopyToDataTable
-                                a = result.Rows.Count
+                                matchedRows = result.Rows.Count
                             End If
                         End If
                     Catch ex As Exception
