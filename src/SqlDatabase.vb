@@ -61,12 +61,11 @@ Public Class SqlDatabase
     Public Function Create(ByVal dataSource As String, ByVal path As String, ByVal databaseName As String, Optional ByVal userID As String = "", Optional ByVal password As String = "") As String
         Dim sqlConnection1 As New System.Data.SqlClient.SqlConnection
         Dim comm As SqlCommand = Nothing
-        Dim DataPath As String
         Dim Script As String
         Dim SqlFileInfo As FileInfo
         Dim files() As String
         Dim file As String
-        Dim CreateTable As SqlTable
+        Dim settingsTable As SqlTable
 
         Try
             ' The first non-empty name is remembered for the instance, cleaned, and later calls
@@ -114,11 +113,10 @@ Public Class SqlDatabase
             RaiseEvent StatusChanged(Status.CreateDatabase)
 
             SqlFileInfo = New FileInfo(My.Application.Info.DirectoryPath & "\Data\CreateDB.sql")
-            DataPath = path
             Script = IO.File.ReadAllText(SqlFileInfo.FullName)
             ' GO is a batch separator of the client tools that SqlCommand does not accept, so
             ' each line that holds only GO is blanked and the whole script is sent as one batch.
-            Script = RegularExpressions.Regex.Replace(Script.Replace("{CompanyName}", databaseName).Replace("{SQLDataPath}", DataPath & "\"), "^[ \t]*GO[ \t]*\r?$", " ", RegularExpressions.RegexOptions.Multiline Or RegularExpressions.RegexOptions.IgnoreCase)
+            Script = RegularExpressions.Regex.Replace(Script.Replace("{CompanyName}", databaseName).Replace("{SQLDataPath}", path & "\"), "^[ \t]*GO[ \t]*\r?$", " ", RegularExpressions.RegexOptions.Multiline Or RegularExpressions.RegexOptions.IgnoreCase)
             comm = New System.Data.SqlClient.SqlCommand(Script, sqlConnection1)
             comm.ExecuteNonQuery()
 
@@ -144,18 +142,18 @@ Public Class SqlDatabase
 
             ' SettingsTable rows come from the table scripts. With no row, no update folders
             ' are applied here.
-            CreateTable = New SqlTable(ConnectionString, "SettingsTable", "SELECT * FROM SettingsTable", False)
-            If CreateTable.Rows.Count > 0 Then
+            settingsTable = New SqlTable(ConnectionString, "SettingsTable", "SELECT * FROM SettingsTable", False)
+            If settingsTable.Rows.Count > 0 Then
                 Dim HighestVersion As Integer
                 HighestVersion = GetHighestFolderID(My.Application.Info.DirectoryPath & "\Data\Updates")
                 ' Each update folder after the stored version runs in order. The stored
                 ' version advances only for folders whose scripts all succeeded, and a failing
                 ' folder does not stop the later ones.
-                For i = CreateTable.Rows(0).Item("DatabaseVersion") + 1 To HighestVersion
+                For i = settingsTable.Rows(0).Item("DatabaseVersion") + 1 To HighestVersion
                     If UpdateScriptFiles(ConnectionString, i) Then
-                        CreateTable = New SqlTable(ConnectionString, "SettingsTable", True, "*", "", "", False)
-                        CreateTable.Rows(0).Item("DatabaseVersion") = i
-                        CreateTable.Save(False)
+                        settingsTable = New SqlTable(ConnectionString, "SettingsTable", True, "*", "", "", False)
+                        settingsTable.Rows(0).Item("DatabaseVersion") = i
+                        settingsTable.Save(False)
                     End If
                 Next
             End If
@@ -258,22 +256,22 @@ Public Class SqlDatabase
         End Try
     End Function
     Public Function ExecuteNonQuery(ByVal connectionString As String, ByVal sqlScriptFile As FileInfo) As Boolean
-        Dim SqlScript As StreamReader = Nothing
+        Dim reader As StreamReader = Nothing
 
         Try
             ' Only successful scripts are logged; a failed run returns False.
-            SqlScript = sqlScriptFile.OpenText()
-            Dim ScriptFile As String = SqlScript.ReadToEnd
-            If ExecuteNonQuery(connectionString, ScriptFile) Then
-                Globals.Logg(String.Format("ExcuteNonQuery: {0}", ScriptFile))
-                Console.WriteLine(String.Format("ExcuteNonQuery: {0}", ScriptFile))
+            reader = sqlScriptFile.OpenText()
+            Dim script As String = reader.ReadToEnd
+            If ExecuteNonQuery(connectionString, script) Then
+                Globals.Logg(String.Format("ExcuteNonQuery: {0}", script))
+                Console.WriteLine(String.Format("ExcuteNonQuery: {0}", script))
                 Return True
             End If
 
         Catch ex As Exception
             Return False
         Finally
-            If SqlScript IsNot Nothing Then SqlScript.Close()
+            If reader IsNot Nothing Then reader.Close()
         End Try
     End Function
     ''' <summary>
@@ -392,7 +390,6 @@ Public Class SqlDatabase
         Dim result As New DataTable
 
         Try
-            Dim RestoreString As String = ""
             With sqlConnection1
                 .ConnectionString = "Initial Catalog=master;Connection Timeout=1;Integrated Security=True;Data Source=" & dataSource & ";"
                 Globals.Logg("BelvoDex.Core.Database.GetLogicalNameTable ConnectionString: " & .ConnectionString)
@@ -621,7 +618,6 @@ Public Class SqlDatabase
             Else
                 Dim row As DataRow
                 row = settingsTable.NewRow
-                row = settingsTable.NewRow
                 row("DatabaseVersion") = 1
                 row("CashSalesInclVAT") = True
                 row("CashWelcomeMessage") = "Välkommen"
@@ -766,14 +762,14 @@ Public Class SqlDatabase
     Public Function GetCompanyFilename(ByVal path As String, ByVal name As String, ByVal conString As String, Optional ByVal copyNumber As Integer = 0) As String
         Try
             Dim NewCompanyName As String = path & "\" & SafeFileName(name) & IIf(copyNumber > 0, "(" & copyNumber.ToString & ")", "") & ".belvodex"
-            Dim ConnectionString As String
+            Dim fileConnectionString As String
             If File.Exists(NewCompanyName) Then
                 'Compare ConnectionString if the same Database and return the same File
-                ConnectionString = GetConnectionStringFromClientFile(NewCompanyName)
+                fileConnectionString = GetConnectionStringFromClientFile(NewCompanyName)
                 ' An existing file is reused only when both Data Source and Initial Catalog
                 ' match conString. Otherwise the next copy number is tried, e.g.
                 ' Acme.belvodex becomes Acme(1).belvodex. Only the file name is returned.
-                If GetDataFromConnectionString(ConnectionString, "Data Source") <> GetDataFromConnectionString(conString, "Data Source") Or GetDataFromConnectionString(ConnectionString, "Initial Catalog") <> GetDataFromConnectionString(conString, "Initial Catalog") Then
+                If GetDataFromConnectionString(fileConnectionString, "Data Source") <> GetDataFromConnectionString(conString, "Data Source") Or GetDataFromConnectionString(fileConnectionString, "Initial Catalog") <> GetDataFromConnectionString(conString, "Initial Catalog") Then
                     Return IO.Path.GetFileName(GetCompanyFilename(path, name, conString, copyNumber + 1))
                 Else
                     Return IO.Path.GetFileName(NewCompanyName)
@@ -807,11 +803,9 @@ Public Class SqlDatabase
     Public Function GetConnectionStringFromClientFile(ByVal clientFile) As String
         Try
             Dim IniFile As New INIReader(clientFile)
-            Dim Result As String
-            Result = IniFile.ReadString("Database", "ConnectionString")
-            Return Result
+            Return IniFile.ReadString("Database", "ConnectionString")
         Catch ex As Exception
-            Return String.Empty.ToString
+            Return String.Empty
         End Try
     End Function
 #End Region
